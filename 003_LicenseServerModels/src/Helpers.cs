@@ -1,0 +1,8 @@
+namespace LicenseServerModels
+{
+    public class Helpers
+    {
+        public static readonly string CertificateToDigitalSign = "MapLicenseServerCertificate";
+        public static readonly string ServerName = "licsrv";
+    }
+}
