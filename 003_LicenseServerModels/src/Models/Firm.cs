@@ -1,0 +1,21 @@
+using System;
+using System.ComponentModel.DataAnnotations;
+using System.ComponentModel.DataAnnotations.Schema;
+using System.Runtime.Serialization;
+
+namespace LicenseServerModels.Models
+{
+    [DataContract]
+    public class Firm
+    {
+        public Firm()
+        {
+            Id = Guid.NewGuid();
+        }
+
+        [Key]
+        [DatabaseGenerated(System.ComponentModel.DataAnnotations.Schema.DatabaseGeneratedOption.Identity)]
+        [DataMember]
+        public Guid Id { get; set; }
+    }
+}
