@@ -1,6 +1,18 @@
 #!/usr/bin/env bash
-# Builds the whole solution and runs every test.
-set -euo pipefail
+# Builds the whole solution, starts the stand-ins of stubs/ in the background, runs every test
+# against them, stops the stand-ins and exits with the tests' status.
+set -uo pipefail
 cd "$(dirname "$0")"
-dotnet build Libraries.slnx
-dotnet test Libraries.slnx --no-build
+dotnet build Libraries.slnx || exit 1
+
+stubs="$(pwd)/stubs"
+dotnet "$stubs/SchemaServer/bin/Debug/net10.0/SchemaServer.dll" > /tmp/SchemaServer.log 2>&1 &
+schema=$!
+trap 'kill $schema' EXIT
+
+for _ in $(seq 60); do
+  (exec 3<>/dev/tcp/127.0.0.1/8099) 2>/dev/null && break
+  sleep 1
+done
+
+http_proxy=http://127.0.0.1:8099 dotnet test Libraries.slnx --no-build
