@@ -1237,6 +1237,7 @@ Partial Public Class Functions
             Return ""
         End Try
 
+        sValidationResult = ValidateJpkVAT2Xml(XmlS)
         If sValidationResult = "" Then
             Return XmlS
         Else

@@ -228,12 +228,12 @@ Partial Public Class Functions
             Next
             'podsumowanie sprzedaży
             XmlN = XmlDoc.CreateNode(XmlNodeType.Element, "SprzedazCtrl", "")
-            ' With no sales rows, both the count and the total are written as 0.
+            ' With no sales rows, the count is written as 0 and the total as 0.00.
             XmlN1 = XmlDoc.CreateNode(XmlNodeType.Element, "LiczbaWierszySprzedazy", "")
             XmlN1.InnerText = iLiczbaSprzedaz.ToString
             XmlN.AppendChild(XmlN1)
             XmlN1 = XmlDoc.CreateNode(XmlNodeType.Element, "PodatekNalezny", "")
-            XmlN1.InnerText = dParam43.ToString.Replace(",", ".")
+            XmlN1.InnerText = dParam43.ToString("#############0.00").Replace(",", ".")
             XmlN.AppendChild(XmlN1)
             ' The control node is appended after all SprzedazWiersz nodes and before any
             ' ZakupWiersz.
@@ -296,7 +296,7 @@ Partial Public Class Functions
             XmlN1.InnerText = iLiczbaZakupow.ToString
             XmlN.AppendChild(XmlN1)
             XmlN1 = XmlDoc.CreateNode(XmlNodeType.Element, "PodatekNaliczony", "")
-            XmlN1.InnerText = dParam47.ToString.Replace(",", ".")
+            XmlN1.InnerText = dParam47.ToString("#############0.00").Replace(",", ".")
             XmlN.AppendChild(XmlN1)
             XmlNNagl.AppendChild(XmlN)
             'Sekcja zakupow -stop-------------------------------------------

@@ -5,10 +5,20 @@
 Public MustInherit Class JpkTestBase
     Protected ReadOnly Jpk As New JPKdll.Functions
     Protected ReadOnly Failures As New List(Of String)
+    Protected Ns As XmlNamespaceManager
 
     Protected Sub New()
         CultureInfo.CurrentCulture = New CultureInfo("pl-PL")
         AddHandler Jpk.XmlCreationFailed, Sub(sMsg) Failures.Add(sMsg)
+    End Sub
+
+    ''' <summary>Adds empty columns of one type, named in a comma-separated list, to a table that
+    ''' is created when missing.</summary>
+    Protected Shared Sub AddColumns(ds As DataSet, tableName As String, type As Type, names As String)
+        If Not ds.Tables.Contains(tableName) Then ds.Tables.Add(tableName)
+        For Each name In names.Split(","c)
+            ds.Tables(tableName).Columns.Add(name, type)
+        Next
     End Sub
 
     ''' <summary>Adds a row to the named table, creating the table and, typed by their values,
@@ -29,12 +39,33 @@ Public MustInherit Class JpkTestBase
         Return row
     End Function
 
-    ''' <summary>Loads a written file with its root namespace bound to the prefix j.</summary>
-    Protected Shared Function Load(path As String, ByRef ns As XmlNamespaceManager) As XmlDocument
+    ''' <summary>The sum of the named Decimal columns over all rows, as the files write totals.</summary>
+    Protected Shared Function Total(table As DataTable, ParamArray columns() As String) As String
+        Dim sum As Decimal = 0
+        For Each row As DataRow In table.Rows
+            For Each column In columns
+                sum += CDec(row(column))
+            Next
+        Next
+        Return sum.ToString("0.00", CultureInfo.InvariantCulture)
+    End Function
+
+    ''' <summary>Loads a written file and binds its root namespace to the prefix j of Ns.</summary>
+    Protected Function Load(path As String) As XmlDocument
+        Assert.True(IO.File.Exists(path), "no file at '" & path & "': " & String.Join(" | ", Failures))
         Dim doc As New XmlDocument
         doc.Load(path)
-        ns = New XmlNamespaceManager(doc.NameTable)
-        ns.AddNamespace("j", doc.DocumentElement.NamespaceURI)
+        Ns = New XmlNamespaceManager(doc.NameTable)
+        Ns.AddNamespace("j", doc.DocumentElement.NamespaceURI)
         Return doc
+    End Function
+
+    ''' <summary>The text of the first node that the XPath finds, or Nothing.</summary>
+    Protected Function Text(doc As XmlDocument, xpath As String) As String
+        Return doc.SelectSingleNode(xpath, Ns)?.InnerText
+    End Function
+
+    Protected Function Count(doc As XmlDocument, xpath As String) As Integer
+        Return doc.SelectNodes(xpath, Ns).Count
     End Function
 End Class
