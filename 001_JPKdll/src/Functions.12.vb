@@ -376,6 +376,9 @@ Partial Public Class Functions
                     xnode = xdoc.CreateNode(XmlNodeType.Element, "P_13_5", "")
                     xnode.InnerText = IIf(IsDBNull(dr1.Item("P_13_5")) = True, "", dr1.Item("P_13_5").ToString().Replace(",", "."))
                     xnode3.AppendChild(xnode)
+                    xnode = xdoc.CreateNode(XmlNodeType.Element, "P_14_5", "")
+                    xnode.InnerText = IIf(IsDBNull(dr1.Item("P_14_5")) = True, "", dr1.Item("P_14_5").ToString().Replace(",", "."))
+                    xnode3.AppendChild(xnode)
                 End If
 
                 'P_13_6'

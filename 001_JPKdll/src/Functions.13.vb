@@ -363,10 +363,13 @@ Partial Public Class Functions
                     xSubNode.AppendChild(xSubNode2)
                 End If
 
-                ' P_13_5 is written only when P_14_5 also has a value.
+                ' P_13_5 and P_14_5 are written together, only when both have a value.
                 If Not IsDBNull(xtr.Item("P_13_5")) And xtr.Item("P_13_5").ToString() <> "" And (Not IsDBNull(xtr.Item("P_14_5")) And xtr.Item("P_14_5").ToString() <> "") Then
                     xSubNode2 = xDoc.CreateNode(System.Xml.XmlNodeType.Element, "P_13_5", "")
                     xSubNode2.InnerText = CStr(IIf(IsDBNull(xtr.Item("P_13_5")), "", xtr.Item("P_13_5").ToString.Replace(",", ".")))
+                    xSubNode.AppendChild(xSubNode2)
+                    xSubNode2 = xDoc.CreateNode(System.Xml.XmlNodeType.Element, "P_14_5", "")
+                    xSubNode2.InnerText = CStr(IIf(IsDBNull(xtr.Item("P_14_5")), "", xtr.Item("P_14_5").ToString.Replace(",", ".")))
                     xSubNode.AppendChild(xSubNode2)
 
                 End If
@@ -782,6 +785,7 @@ Partial Public Class Functions
             Return ""
         End Try
 
+        sValidationInfo = ValidateJpkVAT2Xml(sFileName)
         ' The file is already on disk at this point. When the validation text is not empty and
         ' bCreateIncorrect is False, the caller gets an empty string and an event, but the saved
         ' file stays where it is.

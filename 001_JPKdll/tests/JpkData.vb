@@ -12,14 +12,27 @@ Public MustInherit Class JpkTestBase
         AddHandler Jpk.XmlCreationFailed, Sub(sMsg) Failures.Add(sMsg)
     End Sub
 
-    ''' <summary>Adds empty columns of one type, named in a comma-separated list, to a table that
-    ''' is created when missing.</summary>
+    ''' <summary>Adds the columns named in a comma-separated list that a table, created when
+    ''' missing, lacks: empty, of one type.</summary>
     Protected Shared Sub AddColumns(ds As DataSet, tableName As String, type As Type, names As String)
         If Not ds.Tables.Contains(tableName) Then ds.Tables.Add(tableName)
         For Each name In names.Split(","c)
-            ds.Tables(tableName).Columns.Add(name, type)
+            If Not ds.Tables(tableName).Columns.Contains(name) Then ds.Tables(tableName).Columns.Add(name, type)
         Next
     End Sub
+
+    ''' <summary>The header and subject rows that most generators read.</summary>
+    Protected Shared Function HeaderAndSubject() As DataSet
+        Dim ds As New DataSet
+        AddRow(ds, "tbl_NaglowekJPK_VAT", "KodFormularza", "JPK_VAT", "WariantFormularza", "2", "CelZlozenia", "0",
+               "DataWytworzeniaJPK", "2026-12-01T10:00:00", "DataOd", "2026-11-01", "DataDo", "2026-11-30",
+               "DomyslnyKodWaluty", "PLN", "KodUrzedu", "1471 ")
+        AddRow(ds, "tbl_PodmiotJPK_VAT", "NIP", "5260001246", "PelnaNazwa", "Przykład Sp. z o.o.", "REGON", "012345678",
+               "Email", "biuro@przyklad.pl", "KodKraju", "PL", "Wojewodztwo", "mazowieckie", "Powiat", "Warszawa",
+               "Gmina", "Warszawa", "Ulica", "Prosta", "NrDomu", "1", "NrLokalu", "", "Miejscowosc", "Warszawa",
+               "KodPocztowy", "00-001", "Poczta", "")
+        Return ds
+    End Function
 
     ''' <summary>Adds a row to the named table, creating the table and, typed by their values,
     ''' the columns it lacks: pairs of column name and value.</summary>

@@ -4,14 +4,7 @@ Public Class VatTests
     ''' <summary>Header, subject, two sales and two purchases, with the columns that
     ''' GenerateJpkXmlVat1, 2 and 3 read.</summary>
     Private Shared Function VatDataSet() As DataSet
-        Dim ds As New DataSet
-        AddRow(ds, "tbl_NaglowekJPK_VAT", "KodFormularza", "JPK_VAT", "WariantFormularza", "2", "CelZlozenia", "0",
-               "DataWytworzeniaJPK", "2026-12-01T10:00:00", "DataOd", "2026-11-01", "DataDo", "2026-11-30",
-               "DomyslnyKodWaluty", "PLN", "KodUrzedu", "1471 ")
-        AddRow(ds, "tbl_PodmiotJPK_VAT", "NIP", "5260001246", "PelnaNazwa", "Przykład Sp. z o.o.", "REGON", "012345678",
-               "Email", "biuro@przyklad.pl", "KodKraju", "PL", "Wojewodztwo", "mazowieckie", "Powiat", "Warszawa",
-               "Gmina", "Warszawa", "Ulica", "Prosta", "NrDomu", "1", "NrLokalu", "", "Miejscowosc", "Warszawa",
-               "KodPocztowy", "00-001", "Poczta", "")
+        Dim ds = HeaderAndSubject()
         AddRow(ds, "tbl_SprzedazJPK_VAT", "NrKontrahenta", "7740001454", "NazwaKontrahenta", "Klient A", "AdresKontrahenta", "Kraków",
                "DowodSprzedazy", "FV/1", "DataWystawienia", "2026-11-03", "DataSprzedazy", "2026-11-03",
                "K_15", 230D, "K_16", 18.4D, "K_19", 1000D, "K_20", 230D)
