@@ -112,11 +112,11 @@ Partial Public Class Functions
         '' Podmiot1 - identyfikator
         Try
             xRoot = xDoc.SelectSingleNode("JPK/Podmiot1/IdentyfikatorPodmiotu")
-            xSubNode = xDoc.CreateNode(System.Xml.XmlNodeType.Element, "etd", "NIP", "")
+            xSubNode = xDoc.CreateNode(System.Xml.XmlNodeType.Element, "etd", "NIP", sEtdNameSpace2)
             xSubNode.InnerText = xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0).Item("NIP")
             xRoot.AppendChild(xSubNode)
 
-            xSubNode = xDoc.CreateNode(System.Xml.XmlNodeType.Element, "etd", "PelnaNazwa", "")
+            xSubNode = xDoc.CreateNode(System.Xml.XmlNodeType.Element, "etd", "PelnaNazwa", sEtdNameSpace2)
             xSubNode.InnerText = xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0).Item("PelnaNazwa")
             xRoot.AppendChild(xSubNode)
         Catch ex As Exception

@@ -216,14 +216,8 @@ Partial Public Class Functions
 						xo2.AppendChild(xo)
 
 						If j = 18 AndAlso dr("K_18") = 0 AndAlso Not IsDBNull(dr("K_17")) AndAlso IsNumeric(dr("K_17")) AndAlso CDbl(dr("K_17")) <> 0 Then
-							xo = xd.CreateNode(XmlNodeType.Element, "K_18", "")
-							xo.InnerText = dr("K_18").ToString.Replace(",", ".")
-							xo2.AppendChild(xo)
 						End If
 						If j = 20 AndAlso dr("K_20") = 0 AndAlso Not IsDBNull(dr("K_19")) AndAlso IsNumeric(dr("K_19")) AndAlso CDbl(dr("K_19")) <> 0 Then
-							xo = xd.CreateNode(XmlNodeType.Element, "K_20", "")
-							xo.InnerText = dr("K_20").ToString.Replace(",", ".")
-							xo2.AppendChild(xo)
 						End If
 					End If
 				Next

@@ -50,6 +50,10 @@ Public Class FaTests
 
         Assert.Empty(Failures)
         Assert.Equal(rootNamespace, doc.DocumentElement.NamespaceURI)
+        For Each name In {"NIP", "PelnaNazwa"}
+            Dim element = doc.SelectSingleNode("/j:JPK/j:Podmiot1/j:IdentyfikatorPodmiotu/*[local-name()='" & name & "']", Ns)
+            Assert.Equal(doc.DocumentElement.GetNamespaceOfPrefix("etd"), element?.NamespaceURI)
+        Next
         Assert.Equal(2, Count(doc, "/j:JPK/j:Faktura"))
         Assert.Equal(2, Count(doc, "/j:JPK/j:Faktura[j:P_13_5='100' and j:P_14_5='20']"))
         Assert.Equal("2", Text(doc, "/j:JPK/j:FakturaCtrl/j:LiczbaFaktur"))

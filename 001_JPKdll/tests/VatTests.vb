@@ -38,6 +38,28 @@ Public Class VatTests
         Assert.Equal(Total(ds.Tables("tbl_ZakupJPK_VAT"), "K_46"), Text(doc, "//j:PodatekNaliczony"))
     End Sub
 
+    <Theory>
+    <InlineData(2)>
+    <InlineData(3)>
+    Public Sub GenerateJpkXmlVat_WritesZeroTaxOnceBesideNonZeroBase(version As Integer)
+        Dim ds = VatDataSet()
+        AddColumns(ds, "tbl_SprzedazJPK_VAT", GetType(Decimal), "K_17,K_18")
+        For Each row As DataRow In ds.Tables("tbl_SprzedazJPK_VAT").Rows
+            row("K_17") = 0D
+            row("K_18") = 0D
+        Next
+        Dim sale = ds.Tables("tbl_SprzedazJPK_VAT").Rows(0)
+        sale("K_17") = 0.05D
+        sale("K_20") = 0D
+
+        Dim doc = Load(If(version = 2, Jpk.GenerateJpkXmlVat2(ds), Jpk.GenerateJpkXmlVat3(ds)))
+
+        Assert.Empty(Failures)
+        For Each column In {"K_17", "K_18", "K_19", "K_20"}
+            Assert.Equal(1, Count(doc, "/j:JPK/j:SprzedazWiersz[1]/j:" & column))
+        Next
+    End Sub
+
     <Fact>
     Public Sub GenerateJpkXmlVat1_ReportsMissingHeaderValue()
         Dim ds = VatDataSet()
