@@ -7,10 +7,10 @@ Partial Public Class Functions
         Dim dKwota As Double = 0
 
         Try
-            dKwota = Convert.ToDouble(sKwota.Replace(",", "."))
+            dKwota = Convert.ToDouble(sKwota.Replace(",", "."), CultureInfo.InvariantCulture)
         Catch ex As Exception
             Try
-                dKwota = Convert.ToDouble(sKwota.Replace(".", ","))
+                dKwota = Convert.ToDouble(sKwota.Replace(".", ","), CultureInfo.GetCultureInfo("pl-PL"))
             Catch ex1 As Exception
                 ' After this event, parsing stops and "0" is returned.
                 RaiseEvent XmlCreationFailed("Błąd kwoty : " & ex.Message & ex.StackTrace)

@@ -91,13 +91,12 @@ Partial Public Class Functions
             xmlnode.InnerText = Convert.ToDateTime(xIn.Tables("tbl_NaglowekJPK_VAT").Rows(0).Item("DataWytworzeniaJPK")).ToString("yyyy-MM-ddTHH:mm:ss")
             root.AppendChild(xmlnode)
             xmlnode = xd.CreateNode(XmlNodeType.Element, "DataOd", "")
-            ' Takes the first 10 characters of the value's string form. It yields yyyy-MM-dd only
-            ' if that string already starts with the date in that form. A string shorter than 10
-            ' characters throws and fails the header section.
-            xmlnode.InnerText = xIn.Tables("tbl_NaglowekJPK_VAT").Rows(0).Item("DataOd").ToString.Substring(0, 10)
+            ' Written as yyyy-MM-dd, whether the column holds a date or text such as
+            ' 2017-01-31T00:00:00. A value that is not a date throws and aborts the header.
+            xmlnode.InnerText = Convert.ToDateTime(xIn.Tables("tbl_NaglowekJPK_VAT").Rows(0).Item("DataOd")).ToString("yyyy-MM-dd")
             root.AppendChild(xmlnode)
             xmlnode = xd.CreateNode(XmlNodeType.Element, "DataDo", "")
-            xmlnode.InnerText = xIn.Tables("tbl_NaglowekJPK_VAT").Rows(0).Item("DataDo").ToString.Substring(0, 10)
+            xmlnode.InnerText = Convert.ToDateTime(xIn.Tables("tbl_NaglowekJPK_VAT").Rows(0).Item("DataDo")).ToString("yyyy-MM-dd")
             root.AppendChild(xmlnode)
             xmlnode = xd.CreateNode(XmlNodeType.Element, "DomyslnyKodWaluty", "")
             xmlnode.InnerText = xIn.Tables("tbl_NaglowekJPK_VAT").Rows(0).Item("DomyslnyKodWaluty")
@@ -121,7 +120,7 @@ Partial Public Class Functions
             xmlnode = xd.CreateNode(XmlNodeType.Element, "etd", "PelnaNazwa", sEtdNameSpace)
             xmlnode.InnerText = xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0).Item("PelnaNazwa")
             root.AppendChild(xmlnode)
-            If xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0).Item("REGON") <> "" Then
+            If xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0).Item("REGON").ToString <> "" Then
                 xmlnode = xd.CreateNode(XmlNodeType.Element, "etd", "REGON", sEtdNameSpace)
                 xmlnode.InnerText = xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0).Item("REGON")
                 root.AppendChild(xmlnode)
@@ -207,7 +206,7 @@ Partial Public Class Functions
                     xmlnode.InnerText = IIf(IsDBNull(drFA.Item("P_3A")), "", drFA.Item("P_3A"))
                     elemNode.AppendChild(xmlnode)
                 End If
-                If Not IsDBNull(drFA.Item("P_3A")) And drFA.Item("P_3A").ToString <> "" Then
+                If Not IsDBNull(drFA.Item("P_3B")) And drFA.Item("P_3B").ToString <> "" Then
                     xmlnode = xd.CreateNode(XmlNodeType.Element, "P_3B", "")
                     xmlnode.InnerText = IIf(IsDBNull(drFA.Item("P_3B")), "", drFA.Item("P_3B"))
                     elemNode.AppendChild(xmlnode)
@@ -315,7 +314,7 @@ Partial Public Class Functions
                 elemNode.AppendChild(xmlnode)
                 ' WartoscFaktur is the sum of P_15 over all invoice rows. It is added from the raw
                 ' column value, not from the dot-replaced text written above.
-                dpFaWartosc = dpFaWartosc + IIf(IsDBNull(drFA.Item("P_15")), "", drFA.Item("P_15"))
+                dpFaWartosc = dpFaWartosc + IIf(IsDBNull(drFA.Item("P_15")), 0, drFA.Item("P_15"))
 
                 xmlnode = xd.CreateNode(XmlNodeType.Element, "P_16", "")
                 ' Flags are lowercased because Boolean.ToString gives "True"/"False", while
@@ -525,41 +524,37 @@ Partial Public Class Functions
                     xmlnode.InnerText = IIf(IsDBNull(drZK.Item("P_2B")), "", drZK.Item("P_2B"))
                     elemNode.AppendChild(xmlnode)
                 End If
-                If Not IsDBNull(drZK.Item("P_7")) Or drZK.Item("P_7").ToString <> "" Then
-                    ' P_7 keeps only ASCII letters, digits, hyphens and slashes, so "Usługa #1"
-                    ' becomes "Usuga1". The cleaned value is written back into the caller's
-                    ' DataRow, so the passed-in dataset is changed too, not just the XML.
-                    drZK.Item("P_7") = Regex.Replace(drZK.Item("P_7"), "[^A-Za-z0-9\-/]", "")
+                If Not IsDBNull(drZK.Item("P_7")) And drZK.Item("P_7").ToString <> "" Then
                     xmlnode = xd.CreateNode(XmlNodeType.Element, "P_7", "")
                     xmlnode.InnerText = IIf(IsDBNull(drZK.Item("P_7")), "", drZK.Item("P_7"))
                     elemNode.AppendChild(xmlnode)
                 End If
-                If Not IsDBNull(drZK.Item("P_8A")) Or drZK.Item("P_8A").ToString <> "" Then
+                If Not IsDBNull(drZK.Item("P_8A")) And drZK.Item("P_8A").ToString <> "" Then
                     xmlnode = xd.CreateNode(XmlNodeType.Element, "P_8A", "")
                     xmlnode.InnerText = IIf(IsDBNull(drZK.Item("P_8A")), "", drZK.Item("P_8A"))
                     elemNode.AppendChild(xmlnode)
                 End If
-                If Not IsDBNull(drZK.Item("P_8B")) Or drZK.Item("P_8B").ToString <> "" Then
+                If Not IsDBNull(drZK.Item("P_8B")) And drZK.Item("P_8B").ToString <> "" Then
                     xmlnode = xd.CreateNode(XmlNodeType.Element, "P_8B", "")
                     xmlnode.InnerText = IIf(IsDBNull(drZK.Item("P_8B")), "", drZK.Item("P_8B"))
                     elemNode.AppendChild(xmlnode)
                 End If
-                If Not IsDBNull(drZK.Item("P_9A")) Or drZK.Item("P_9A").ToString <> "" Then
+                If Not IsDBNull(drZK.Item("P_9A")) And drZK.Item("P_9A").ToString <> "" Then
                     xmlnode = xd.CreateNode(XmlNodeType.Element, "P_9A", "")
                     xmlnode.InnerText = IIf(IsDBNull(drZK.Item("P_9A")), "", drZK.Item("P_9A").ToString.Replace(",", "."))
                     elemNode.AppendChild(xmlnode)
                 End If
-                If Not IsDBNull(drZK.Item("P_9B")) Or drZK.Item("P_9B").ToString <> "" Then
+                If Not IsDBNull(drZK.Item("P_9B")) And drZK.Item("P_9B").ToString <> "" Then
                     xmlnode = xd.CreateNode(XmlNodeType.Element, "P_9B", "")
                     xmlnode.InnerText = IIf(IsDBNull(drZK.Item("P_9B")), "", drZK.Item("P_9B").ToString.Replace(",", "."))
                     elemNode.AppendChild(xmlnode)
                 End If
-                If Not IsDBNull(drZK.Item("P_10")) Or drZK.Item("P_10").ToString <> "" Then
+                If Not IsDBNull(drZK.Item("P_10")) And drZK.Item("P_10").ToString <> "" Then
                     xmlnode = xd.CreateNode(XmlNodeType.Element, "P_10", "")
                     xmlnode.InnerText = IIf(IsDBNull(drZK.Item("P_10")), "", drZK.Item("P_10").ToString.Replace(",", "."))
                     elemNode.AppendChild(xmlnode)
                 End If
-                If Not IsDBNull(drZK.Item("P_11")) Or drZK.Item("P_11").ToString <> "" Then
+                If Not IsDBNull(drZK.Item("P_11")) And drZK.Item("P_11").ToString <> "" Then
                     xmlnode = xd.CreateNode(XmlNodeType.Element, "P_11", "")
                     xmlnode.InnerText = IIf(IsDBNull(drZK.Item("P_11")), "", drZK.Item("P_11").ToString.Replace(",", "."))
                     ' WartoscWierszyFaktur is the sum of P_11 over all line rows, with a null P_11
@@ -567,7 +562,7 @@ Partial Public Class Functions
                     dpPoz = dpPoz + IIf(IsDBNull(drZK.Item("P_11")), 0, drZK.Item("P_11"))
                     elemNode.AppendChild(xmlnode)
                 End If
-                If Not IsDBNull(drZK.Item("P_11A")) Or drZK.Item("P_11A").ToString <> "" Then
+                If Not IsDBNull(drZK.Item("P_11A")) And drZK.Item("P_11A").ToString <> "" Then
                     xmlnode = xd.CreateNode(XmlNodeType.Element, "P_11A", "")
                     ' A null P_11A is written as "0", not as an empty element.
                     xmlnode.InnerText = IIf(IsDBNull(drZK.Item("P_11A")), "0", drZK.Item("P_11A").ToString.Replace(",", "."))

@@ -96,15 +96,15 @@ Partial Public Class Functions
 
             'DataOd'
             xnode = xdoc.CreateNode(XmlNodeType.Element, "DataOd", "")
-            ' Keeps the first ten characters of the value's text, so that text must begin with the
-            ' date in the ten-character form the schema expects. Shorter text throws and aborts
-            ' the header. DataDo below follows the same rule.
-            xnode.InnerText = xIn.Tables("tbl_NaglowekJPK_VAT").Rows(0).Item("DataOd").ToString().Substring(0, 10)
+            ' Written as yyyy-MM-dd, whether the column holds a date or text such as
+            ' 2017-01-31T00:00:00. A value that is not a date throws and aborts the header.
+            ' DataDo below follows the same rule.
+            xnode.InnerText = Convert.ToDateTime(xIn.Tables("tbl_NaglowekJPK_VAT").Rows(0).Item("DataOd")).ToString("yyyy-MM-dd")
             xnode2.AppendChild(xnode)
 
             'DataDo'
             xnode = xdoc.CreateNode(XmlNodeType.Element, "DataDo", "")
-            xnode.InnerText = xIn.Tables("tbl_NaglowekJPK_VAT").Rows(0).Item("DataDo").ToString().Substring(0, 10)
+            xnode.InnerText = Convert.ToDateTime(xIn.Tables("tbl_NaglowekJPK_VAT").Rows(0).Item("DataDo")).ToString("yyyy-MM-dd")
             xnode2.AppendChild(xnode)
 
             'KodUrzedu'
@@ -147,7 +147,7 @@ Partial Public Class Functions
 
             'KodKraju'
             xnode = xdoc.CreateNode(XmlNodeType.Element, "etd", "KodKraju", sEtdNameSpace2)
-            xnode.InnerText = xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0).Item("KodKraju")
+            xnode.InnerText = xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0).Item("KodKraju").ToString
             ' Both branches append the element, so all eight address elements are always present.
             ' An empty value is written as "b.d" instead of being left out. The same pattern
             ' repeats for each field below.
@@ -155,37 +155,37 @@ Partial Public Class Functions
 
             'Wojewodztwo'
             xnode = xdoc.CreateNode(XmlNodeType.Element, "etd", "Wojewodztwo", sEtdNameSpace2)
-            xnode.InnerText = xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0).Item("Wojewodztwo")
+            xnode.InnerText = xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0).Item("Wojewodztwo").ToString
             If IsDBNull(xnode.InnerText) = False And xnode.InnerText?.ToString() <> "" Then xnode2.AppendChild(xnode) Else xnode.InnerText = "b.d" : xnode2.AppendChild(xnode)
 
             'Powiat'
             xnode = xdoc.CreateNode(XmlNodeType.Element, "etd", "Powiat", sEtdNameSpace2)
-            xnode.InnerText = xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0).Item("Powiat")
+            xnode.InnerText = xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0).Item("Powiat").ToString
             If IsDBNull(xnode.InnerText) = False And xnode.InnerText?.ToString() <> "" Then xnode2.AppendChild(xnode) Else xnode.InnerText = "b.d" : xnode2.AppendChild(xnode)
 
             'Gmina'
             xnode = xdoc.CreateNode(XmlNodeType.Element, "etd", "Gmina", sEtdNameSpace2)
-            xnode.InnerText = xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0).Item("Gmina")
+            xnode.InnerText = xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0).Item("Gmina").ToString
             If IsDBNull(xnode.InnerText) = False And xnode.InnerText?.ToString() <> "" Then xnode2.AppendChild(xnode) Else xnode.InnerText = "b.d" : xnode2.AppendChild(xnode)
 
             'Ulica'
             xnode = xdoc.CreateNode(XmlNodeType.Element, "etd", "Ulica", sEtdNameSpace2)
-            xnode.InnerText = xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0).Item("Ulica")
+            xnode.InnerText = xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0).Item("Ulica").ToString
             If IsDBNull(xnode.InnerText) = False And xnode.InnerText?.ToString() <> "" Then xnode2.AppendChild(xnode) Else xnode.InnerText = "b.d" : xnode2.AppendChild(xnode)
 
             'NrDomu'
             xnode = xdoc.CreateNode(XmlNodeType.Element, "etd", "NrDomu", sEtdNameSpace2)
-            xnode.InnerText = xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0).Item("NrDomu")
+            xnode.InnerText = xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0).Item("NrDomu").ToString
             If IsDBNull(xnode.InnerText) = False And xnode.InnerText?.ToString() <> "" Then xnode2.AppendChild(xnode) Else xnode.InnerText = "b.d" : xnode2.AppendChild(xnode)
 
             'Miejscowosc'
             xnode = xdoc.CreateNode(XmlNodeType.Element, "etd", "Miejscowosc", sEtdNameSpace2)
-            xnode.InnerText = xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0).Item("Miejscowosc")
+            xnode.InnerText = xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0).Item("Miejscowosc").ToString
             If IsDBNull(xnode.InnerText) = False And xnode.InnerText?.ToString() <> "" Then xnode2.AppendChild(xnode) Else xnode.InnerText = "b.d" : xnode2.AppendChild(xnode)
 
             'KodPocztowy'
             xnode = xdoc.CreateNode(XmlNodeType.Element, "etd", "KodPocztowy", sEtdNameSpace2)
-            xnode.InnerText = xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0).Item("KodPocztowy")
+            xnode.InnerText = xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0).Item("KodPocztowy").ToString
             If IsDBNull(xnode.InnerText) = False And xnode.InnerText?.ToString() <> "" Then xnode2.AppendChild(xnode) Else xnode.InnerText = "b.d" : xnode2.AppendChild(xnode)
 
         Catch ex As Exception
@@ -237,7 +237,7 @@ Partial Public Class Functions
                 End If
 
                 'P_3B
-                If IsDBNull(dr1.Item("P_3A")) = False And dr1.Item("P_3A").ToString() <> "" Then
+                If IsDBNull(dr1.Item("P_3B")) = False And dr1.Item("P_3B").ToString() <> "" Then
                     xnode = xdoc.CreateNode(XmlNodeType.Element, "P_3B", "")
                     xnode.InnerText = IIf(IsDBNull(dr1.Item("P_3B")) = True, "", dr1.Item("P_3B"))
                     xnode3.AppendChild(xnode)
@@ -399,7 +399,7 @@ Partial Public Class Functions
                 xnode = xdoc.CreateNode(XmlNodeType.Element, "P_15", "")
                 xnode.InnerText = IIf(IsDBNull(dr1.Item("P_15")) = True, "", dr1.Item("P_15").ToString().Replace(",", "."))
                 xnode3.AppendChild(xnode)
-                WartoscFaktur = WartoscFaktur + IIf(IsDBNull(dr1.Item("P_15")) = True, "", dr1.Item("P_15"))
+                WartoscFaktur = WartoscFaktur + IIf(IsDBNull(dr1.Item("P_15")) = True, 0, dr1.Item("P_15"))
 
                 'P_16'
                 xnode = xdoc.CreateNode(XmlNodeType.Element, "P_16", "")
@@ -637,49 +637,44 @@ Partial Public Class Functions
                     xnode3.AppendChild(xnode)
                 End If
 
-                ' This test uses Or, so any non-null value passes, an empty one included. The
-                ' Regex result is written back into the caller's DataRow, which changes xIn
-                ' itself. It drops everything except ASCII letters, digits, hyphen and slash,
-                ' spaces included, so "Usługa A-1" becomes "UsugaA-1". Lowercase letters are kept.
-                If IsDBNull(dr1.Item("P_7")) = False Or dr1.Item("P_7").ToString() <> "" Then
-                    'powinna być tylko zachodnioeuropejska wielka litera, arabskie cyfry, myślnik, ukośnik
-                    dr1.Item("P_7") = Regex.Replace(dr1.Item("P_7"), "[^A-Za-z0-9\-/]", "")
+                ' Like the fields below, P_7 is written as given and left out when null or empty.
+                If IsDBNull(dr1.Item("P_7")) = False And dr1.Item("P_7").ToString() <> "" Then
                     xnode = xdoc.CreateNode(XmlNodeType.Element, "P_7", "")
                     xnode.InnerText = IIf(IsDBNull(dr1.Item("P_7")) = True, "", dr1.Item("P_7"))
                     xnode3.AppendChild(xnode)
                 End If
 
-                If IsDBNull(dr1.Item("P_8A")) = False Or dr1.Item("P_8A").ToString() <> "" Then
+                If IsDBNull(dr1.Item("P_8A")) = False And dr1.Item("P_8A").ToString() <> "" Then
                     xnode = xdoc.CreateNode(XmlNodeType.Element, "P_8A", "")
                     xnode.InnerText = IIf(IsDBNull(dr1.Item("P_8A")) = True, "", dr1.Item("P_8A"))
                     xnode3.AppendChild(xnode)
                 End If
 
-                If IsDBNull(dr1.Item("P_8B")) = False Or dr1.Item("P_8B").ToString() <> "" Then
+                If IsDBNull(dr1.Item("P_8B")) = False And dr1.Item("P_8B").ToString() <> "" Then
                     xnode = xdoc.CreateNode(XmlNodeType.Element, "P_8B", "")
                     xnode.InnerText = IIf(IsDBNull(dr1.Item("P_8B")) = True, "", dr1.Item("P_8B"))
                     xnode3.AppendChild(xnode)
                 End If
 
-                If IsDBNull(dr1.Item("P_9A")) = False Or dr1.Item("P_9A").ToString() <> "" Then
+                If IsDBNull(dr1.Item("P_9A")) = False And dr1.Item("P_9A").ToString() <> "" Then
                     xnode = xdoc.CreateNode(XmlNodeType.Element, "P_9A", "")
                     xnode.InnerText = IIf(IsDBNull(dr1.Item("P_9A")) = True, "", dr1.Item("P_9A").ToString().Replace(",", "."))
                     xnode3.AppendChild(xnode)
                 End If
 
-                If IsDBNull(dr1.Item("P_9B")) = False Or dr1.Item("P_9B").ToString() <> "" Then
+                If IsDBNull(dr1.Item("P_9B")) = False And dr1.Item("P_9B").ToString() <> "" Then
                     xnode = xdoc.CreateNode(XmlNodeType.Element, "P_9B", "")
                     xnode.InnerText = IIf(IsDBNull(dr1.Item("P_9B")) = True, "", dr1.Item("P_9B").ToString().Replace(",", "."))
                     xnode3.AppendChild(xnode)
                 End If
 
-                If IsDBNull(dr1.Item("P_10")) = False Or dr1.Item("P_10").ToString() <> "" Then
+                If IsDBNull(dr1.Item("P_10")) = False And dr1.Item("P_10").ToString() <> "" Then
                     xnode = xdoc.CreateNode(XmlNodeType.Element, "P_10", "")
                     xnode.InnerText = IIf(IsDBNull(dr1.Item("P_10")) = True, "", dr1.Item("P_10").ToString().Replace(",", "."))
                     xnode3.AppendChild(xnode)
                 End If
 
-                If IsDBNull(dr1.Item("P_11")) = False Or dr1.Item("P_11").ToString() <> "" Then
+                If IsDBNull(dr1.Item("P_11")) = False And dr1.Item("P_11").ToString() <> "" Then
                     xnode = xdoc.CreateNode(XmlNodeType.Element, "P_11", "")
                     xnode.InnerText = IIf(IsDBNull(dr1.Item("P_11")) = True, "", dr1.Item("P_11").ToString().Replace(",", "."))
                     ' Only lines whose P_11 element is written add to WartoscWierszyFaktur, so the
@@ -688,14 +683,13 @@ Partial Public Class Functions
                     xnode3.AppendChild(xnode)
                 End If
 
-                If IsDBNull(dr1.Item("P_11A")) = False Or dr1.Item("P_11A").ToString() <> "" Then
+                If IsDBNull(dr1.Item("P_11A")) = False And dr1.Item("P_11A").ToString() <> "" Then
                     xnode = xdoc.CreateNode(XmlNodeType.Element, "P_11A", "")
                     xnode.InnerText = IIf(IsDBNull(dr1.Item("P_11A")) = True, "0", dr1.Item("P_11A").ToString().Replace(",", "."))
                     xnode3.AppendChild(xnode)
                 End If
 
-                ' P_12 uses And, so an empty value leaves the element out, unlike the Or checks
-                ' above.
+                ' P_12 too is left out when its value is null or empty.
                 If IsDBNull(dr1.Item("P_12")) = False And dr1.Item("P_12").ToString() <> "" Then
                     xnode = xdoc.CreateNode(XmlNodeType.Element, "P_12", "")
                     xnode.InnerText = IIf(IsDBNull(dr1.Item("P_12")) = True, "", dr1.Item("P_12")).ToString.ToLower
@@ -732,7 +726,7 @@ Partial Public Class Functions
             For Each dr1 As DataRow In xIn.Tables("tbl_fa_Zamowienie").Rows
                 posW = posW + 1
 
-                WartoscZamowien = WartoscZamowien + Convert.ToDouble(IIf(IsDBNull(dr1.Item("WartoscZamowienia")) = True, "", dr1.Item("WartoscZamowienia")))
+                WartoscZamowien = WartoscZamowien + Convert.ToDouble(IIf(IsDBNull(dr1.Item("WartoscZamowienia")) = True, 0, dr1.Item("WartoscZamowienia")))
 
                 xnode3 = xdoc.CreateNode(XmlNodeType.Element, "Zamowienie", "")
                 ' The root is reselected on every order because the line loop below reuses xnode2

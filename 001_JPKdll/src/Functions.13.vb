@@ -90,14 +90,13 @@ Partial Public Class Functions
             xRoot.AppendChild(xSubNode)
 
             xSubNode = xDoc.CreateNode(System.Xml.XmlNodeType.Element, "DataOd", "")
-            ' This takes the first 10 characters of the value's ToString, so the result depends on
-            ' how the current culture prints the value. A string shorter than 10 characters throws
-            ' and is reported as a header failure.
-            xSubNode.InnerText = xIn.Tables("tbl_NaglowekJPK_VAT").Rows(0).Item("DataOd").ToString().Substring(0, 10)
+            ' Written as yyyy-MM-dd, whether the column holds a date or text such as
+            ' 2017-01-31T00:00:00. A value that is not a date throws and aborts the header.
+            xSubNode.InnerText = Convert.ToDateTime(xIn.Tables("tbl_NaglowekJPK_VAT").Rows(0).Item("DataOd")).ToString("yyyy-MM-dd")
             xRoot.AppendChild(xSubNode)
 
             xSubNode = xDoc.CreateNode(System.Xml.XmlNodeType.Element, "DataDo", "")
-            xSubNode.InnerText = xIn.Tables("tbl_NaglowekJPK_VAT").Rows(0).Item("DataDo").ToString().Substring(0, 10)
+            xSubNode.InnerText = Convert.ToDateTime(xIn.Tables("tbl_NaglowekJPK_VAT").Rows(0).Item("DataDo")).ToString("yyyy-MM-dd")
             xRoot.AppendChild(xSubNode)
 
             xSubNode = xDoc.CreateNode(System.Xml.XmlNodeType.Element, "KodUrzedu", "")
@@ -128,7 +127,7 @@ Partial Public Class Functions
         Try
             xRoot = xDoc.SelectSingleNode("JPK/Podmiot1/AdresPodmiotu")
             xSubNode = xDoc.CreateNode(System.Xml.XmlNodeType.Element, "etd", "KodKraju", sEtdNameSpace2)
-            xSubNode.InnerText = xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0).Item("KodKraju")
+            xSubNode.InnerText = xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0).Item("KodKraju").ToString
             ' Each address element is always emitted. When the value is empty, the placeholder
             ' "b.d" is written instead of leaving the element out.
             If Not IsDBNull(xSubNode.InnerText) And xSubNode.InnerText?.ToString() <> "" Then
@@ -139,7 +138,7 @@ Partial Public Class Functions
             End If
 
             xSubNode = xDoc.CreateNode(System.Xml.XmlNodeType.Element, "etd", "Wojewodztwo", sEtdNameSpace2)
-            xSubNode.InnerText = xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0).Item("Wojewodztwo")
+            xSubNode.InnerText = xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0).Item("Wojewodztwo").ToString
             If Not IsDBNull(xSubNode.InnerText) And xSubNode.InnerText?.ToString() <> "" Then
                 xRoot.AppendChild(xSubNode)
             Else
@@ -148,7 +147,7 @@ Partial Public Class Functions
             End If
 
             xSubNode = xDoc.CreateNode(System.Xml.XmlNodeType.Element, "etd", "Powiat", sEtdNameSpace2)
-            xSubNode.InnerText = xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0).Item("Powiat")
+            xSubNode.InnerText = xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0).Item("Powiat").ToString
             If Not IsDBNull(xSubNode.InnerText) And xSubNode.InnerText?.ToString() <> "" Then
                 xRoot.AppendChild(xSubNode)
             Else
@@ -157,7 +156,7 @@ Partial Public Class Functions
             End If
 
             xSubNode = xDoc.CreateNode(System.Xml.XmlNodeType.Element, "etd", "Gmina", sEtdNameSpace2)
-            xSubNode.InnerText = xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0).Item("Gmina")
+            xSubNode.InnerText = xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0).Item("Gmina").ToString
             If Not IsDBNull(xSubNode.InnerText) And xSubNode.InnerText?.ToString() <> "" Then
                 xRoot.AppendChild(xSubNode)
             Else
@@ -166,7 +165,7 @@ Partial Public Class Functions
             End If
 
             xSubNode = xDoc.CreateNode(System.Xml.XmlNodeType.Element, "etd", "Ulica", sEtdNameSpace2)
-            xSubNode.InnerText = xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0).Item("Ulica")
+            xSubNode.InnerText = xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0).Item("Ulica").ToString
             If Not IsDBNull(xSubNode.InnerText) And xSubNode.InnerText?.ToString() <> "" Then
                 xRoot.AppendChild(xSubNode)
             Else
@@ -175,7 +174,7 @@ Partial Public Class Functions
             End If
 
             xSubNode = xDoc.CreateNode(System.Xml.XmlNodeType.Element, "etd", "NrDomu", sEtdNameSpace2)
-            xSubNode.InnerText = xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0).Item("NrDomu")
+            xSubNode.InnerText = xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0).Item("NrDomu").ToString
             If Not IsDBNull(xSubNode.InnerText) And xSubNode.InnerText?.ToString() <> "" Then
                 xRoot.AppendChild(xSubNode)
             Else
@@ -184,7 +183,7 @@ Partial Public Class Functions
             End If
 
             xSubNode = xDoc.CreateNode(System.Xml.XmlNodeType.Element, "etd", "Miejscowosc", sEtdNameSpace2)
-            xSubNode.InnerText = xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0).Item("Miejscowosc")
+            xSubNode.InnerText = xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0).Item("Miejscowosc").ToString
             If Not IsDBNull(xSubNode.InnerText) And xSubNode.InnerText?.ToString() <> "" Then
                 xRoot.AppendChild(xSubNode)
             Else
@@ -193,7 +192,7 @@ Partial Public Class Functions
             End If
 
             xSubNode = xDoc.CreateNode(System.Xml.XmlNodeType.Element, "etd", "KodPocztowy", sEtdNameSpace2)
-            xSubNode.InnerText = xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0).Item("KodPocztowy")
+            xSubNode.InnerText = xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0).Item("KodPocztowy").ToString
             If Not IsDBNull(xSubNode.InnerText) And xSubNode.InnerText?.ToString() <> "" Then
                 xRoot.AppendChild(xSubNode)
             Else
@@ -243,7 +242,7 @@ Partial Public Class Functions
                     xSubNode.AppendChild(xSubNode2)
                 End If
 
-                If Not IsDBNull(xtr.Item("P_3A")) And xtr.Item("P_3A").ToString() <> "" Then
+                If Not IsDBNull(xtr.Item("P_3B")) And xtr.Item("P_3B").ToString() <> "" Then
                     xSubNode2 = xDoc.CreateNode(System.Xml.XmlNodeType.Element, "P_3B", "")
                     xSubNode2.InnerText = CStr(IIf(IsDBNull(xtr.Item("P_3B")), "", xtr.Item("P_3B")))
                     xSubNode.AppendChild(xSubNode2)
@@ -389,7 +388,7 @@ Partial Public Class Functions
                 xSubNode2 = xDoc.CreateNode(System.Xml.XmlNodeType.Element, "P_15", "")
                 xSubNode2.InnerText = CStr(IIf(IsDBNull(xtr.Item("P_15")), "", xtr.Item("P_15").ToString.Replace(",", ".")))
                 xSubNode.AppendChild(xSubNode2)
-                wartoscFakturCalosciowa += IIf(IsDBNull(xtr.Item("P_15")), "", xtr.Item("P_15"))
+                wartoscFakturCalosciowa += IIf(IsDBNull(xtr.Item("P_15")), 0, xtr.Item("P_15"))
 
                 xSubNode2 = xDoc.CreateNode(System.Xml.XmlNodeType.Element, "P_16", "")
                 ' Values are lower-cased because Boolean.ToString gives "True" and "False", while
@@ -596,15 +595,10 @@ Partial Public Class Functions
                     xSubNode.AppendChild(xSubNode2)
                 End If
 
-                ' With Or, this branch runs for any non-null value, including an empty string, and
-                ' the Else runs only when P_7 is DBNull. So a null name becomes "b.d" and
-                ' everything else goes through the filter.
-                If Not IsDBNull(xtr.Item("P_7")) Or xtr.Item("P_7").ToString() <> "" Then
+                ' A null or empty name is written as "b.d", any other name as given.
+                If Not IsDBNull(xtr.Item("P_7")) And xtr.Item("P_7").ToString() <> "" Then
                     xSubNode2 = xDoc.CreateNode(System.Xml.XmlNodeType.Element, "P_7", "")
-                    ' The filter keeps only ASCII letters, digits, hyphen and slash. For example,
-                    ' "Kabel 3x1,5 mm" becomes "Kabel3x15mm", and Polish letters such as "ł" are
-                    ' dropped.
-                    xSubNode2.InnerText = CStr(IIf(IsDBNull(xtr.Item("P_7")), "", Regex.Replace(xtr.Item("P_7"), "[^A-Za-z0-9\-/]", "")))
+                    xSubNode2.InnerText = CStr(IIf(IsDBNull(xtr.Item("P_7")), "", xtr.Item("P_7")))
                     xSubNode.AppendChild(xSubNode2)
                 Else
                     xSubNode2 = xDoc.CreateNode(System.Xml.XmlNodeType.Element, "P_7", "")
@@ -613,48 +607,47 @@ Partial Public Class Functions
 
                 End If
 
-                ' Because the test uses Or, the element is written whenever the column is not
-                ' DBNull, so an empty string still produces an empty element. Only a null value
-                ' skips it. The same holds for P_8B through P_11A below.
-                If Not IsDBNull(xtr.Item("P_8A")) Or xtr.Item("P_8A").ToString() <> "" Then
+                ' A null or empty value leaves the element out. The same holds for P_8B through
+                ' P_11A below.
+                If Not IsDBNull(xtr.Item("P_8A")) And xtr.Item("P_8A").ToString() <> "" Then
                     xSubNode2 = xDoc.CreateNode(System.Xml.XmlNodeType.Element, "P_8A", "")
                     xSubNode2.InnerText = CStr(IIf(IsDBNull(xtr.Item("P_8A")), "", xtr.Item("P_8A")))
                     xSubNode.AppendChild(xSubNode2)
                 End If
 
-                If Not IsDBNull(xtr.Item("P_8B")) Or xtr.Item("P_8B").ToString() <> "" Then
+                If Not IsDBNull(xtr.Item("P_8B")) And xtr.Item("P_8B").ToString() <> "" Then
                     xSubNode2 = xDoc.CreateNode(System.Xml.XmlNodeType.Element, "P_8B", "")
                     xSubNode2.InnerText = CStr(IIf(IsDBNull(xtr.Item("P_8B")), "", xtr.Item("P_8B")))
                     xSubNode.AppendChild(xSubNode2)
                 End If
 
-                If Not IsDBNull(xtr.Item("P_9A")) Or xtr.Item("P_9A").ToString() <> "" Then
+                If Not IsDBNull(xtr.Item("P_9A")) And xtr.Item("P_9A").ToString() <> "" Then
                     xSubNode2 = xDoc.CreateNode(System.Xml.XmlNodeType.Element, "P_9A", "")
                     xSubNode2.InnerText = CStr(IIf(IsDBNull(xtr.Item("P_9A")), "", xtr.Item("P_9A").ToString.Replace(",", ".")))
                     xSubNode.AppendChild(xSubNode2)
                 End If
 
 
-                If Not IsDBNull(xtr.Item("P_9B")) Or xtr.Item("P_9B").ToString() <> "" Then
+                If Not IsDBNull(xtr.Item("P_9B")) And xtr.Item("P_9B").ToString() <> "" Then
                     xSubNode2 = xDoc.CreateNode(System.Xml.XmlNodeType.Element, "P_9B", "")
                     xSubNode2.InnerText = CStr(IIf(IsDBNull(xtr.Item("P_9B")), "", xtr.Item("P_9B").ToString.Replace(",", ".")))
                     xSubNode.AppendChild(xSubNode2)
                 End If
 
-                If Not IsDBNull(xtr.Item("P_10")) Or xtr.Item("P_10").ToString() <> "" Then
+                If Not IsDBNull(xtr.Item("P_10")) And xtr.Item("P_10").ToString() <> "" Then
                     xSubNode2 = xDoc.CreateNode(System.Xml.XmlNodeType.Element, "P_10", "")
                     xSubNode2.InnerText = CStr(IIf(IsDBNull(xtr.Item("P_10")), "", xtr.Item("P_10").ToString.Replace(",", ".")))
                     xSubNode.AppendChild(xSubNode2)
                 End If
 
-                If Not IsDBNull(xtr.Item("P_11")) Or xtr.Item("P_11").ToString() <> "" Then
+                If Not IsDBNull(xtr.Item("P_11")) And xtr.Item("P_11").ToString() <> "" Then
                     xSubNode2 = xDoc.CreateNode(System.Xml.XmlNodeType.Element, "P_11", "")
                     xSubNode2.InnerText = CStr(IIf(IsDBNull(xtr.Item("P_11")), "", xtr.Item("P_11").ToString.Replace(",", ".")))
                     wartoscFakturCalosciowa += IIf(IsDBNull(xtr.Item("P_11")), 0, xtr.Item("P_11"))
                     xSubNode.AppendChild(xSubNode2)
                 End If
 
-                If Not IsDBNull(xtr.Item("P_11A")) Or xtr.Item("P_11A").ToString() <> "" Then
+                If Not IsDBNull(xtr.Item("P_11A")) And xtr.Item("P_11A").ToString() <> "" Then
                     xSubNode2 = xDoc.CreateNode(System.Xml.XmlNodeType.Element, "P_11A", "")
                     xSubNode2.InnerText = CStr(IIf(IsDBNull(xtr.Item("P_11A")), "0", xtr.Item("P_11A").ToString.Replace(",", ".")))
                     xSubNode.AppendChild(xSubNode2)
@@ -691,7 +684,7 @@ Partial Public Class Functions
             Dim wartoscZamowienCalosciowa As Double = 0
             For Each xtr As DataRow In xIn.Tables("tbl_fa_Zamowienie").Rows
                 k += 1
-                wartoscZamowienCalosciowa += Convert.ToDouble(IIf(IsDBNull(xtr.Item("WartoscZamowienia")), "", xtr.Item("WartoscZamowienia")))
+                wartoscZamowienCalosciowa += Convert.ToDouble(IIf(IsDBNull(xtr.Item("WartoscZamowienia")), 0, xtr.Item("WartoscZamowienia")))
                 xSubNode = xDoc.CreateNode(System.Xml.XmlNodeType.Element, "Zamowienie", "")
 
                 ' The nested line loop below repoints xRoot at each new ZamowienieWiersz node, so

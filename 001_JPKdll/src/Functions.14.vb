@@ -85,13 +85,12 @@ Partial Public Class Functions
             xElement.InnerText = Convert.ToDateTime(xIn.Tables("tbl_NaglowekJPK_VAT").Rows(0)("DataWytworzeniaJPK")).ToString("yyyy-MM-ddTHH:mm:ss")
             xRoot.AppendChild(xElement)
             xElement = xDom.CreateNode(XmlNodeType.Element, "DataOd", "")
-            ' Takes the first 10 characters of the value's string form, so the date must print as
-            ' a 10-character yyyy-MM-dd prefix. A shorter string throws, and the header section
-            ' reports it.
-            xElement.InnerText = xIn.Tables("tbl_NaglowekJPK_VAT").Rows(0)("DataOd").ToString.Substring(0, 10)
+            ' Written as yyyy-MM-dd, whether the column holds a date or text such as
+            ' 2017-01-31T00:00:00. A value that is not a date throws and aborts the header.
+            xElement.InnerText = Convert.ToDateTime(xIn.Tables("tbl_NaglowekJPK_VAT").Rows(0)("DataOd")).ToString("yyyy-MM-dd")
             xRoot.AppendChild(xElement)
             xElement = xDom.CreateNode(XmlNodeType.Element, "DataDo", "")
-            xElement.InnerText = xIn.Tables("tbl_NaglowekJPK_VAT").Rows(0)("DataDo").ToString.Substring(0, 10)
+            xElement.InnerText = Convert.ToDateTime(xIn.Tables("tbl_NaglowekJPK_VAT").Rows(0)("DataDo")).ToString("yyyy-MM-dd")
             xRoot.AppendChild(xElement)
             xElement = xDom.CreateNode(XmlNodeType.Element, "DomyslnyKodWaluty", "")
             xElement.InnerText = xIn.Tables("tbl_NaglowekJPK_VAT").Rows(0)("DomyslnyKodWaluty")
@@ -119,7 +118,7 @@ Partial Public Class Functions
             xElement.InnerText = xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0)("PelnaNazwa")
             xRoot.AppendChild(xElement)
             ' REGON is optional and is written only when the column holds a non-empty value.
-            If xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0)("REGON") <> "" Then
+            If xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0)("REGON").ToString <> "" Then
                 xElement = xDom.CreateNode(XmlNodeType.Element, "etd", "REGON", sEtdNameSpace2)
                 xElement.InnerText = xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0)("REGON")
                 xRoot.AppendChild(xElement)
@@ -137,7 +136,7 @@ Partial Public Class Functions
             ' Each address field that comes out empty is written as the placeholder "b.d". Every
             ' address element is therefore always present and never empty.
             xElement = xDom.CreateNode(XmlNodeType.Element, "etd", "KodKraju", sEtdNameSpace2)
-            xElement.InnerText = xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0)("KodKraju")
+            xElement.InnerText = xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0)("KodKraju").ToString
             If Not (IsDBNull(xElement.InnerText)) And xElement.InnerText?.ToString() <> "" Then
                 xRoot.AppendChild(xElement)
             Else
@@ -145,7 +144,7 @@ Partial Public Class Functions
                 xRoot.AppendChild(xElement)
             End If
             xElement = xDom.CreateNode(XmlNodeType.Element, "etd", "Wojewodztwo", sEtdNameSpace2)
-            xElement.InnerText = xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0)("Wojewodztwo")
+            xElement.InnerText = xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0)("Wojewodztwo").ToString
             If Not (IsDBNull(xElement.InnerText)) And xElement.InnerText?.ToString() <> "" Then
                 xRoot.AppendChild(xElement)
             Else
@@ -153,7 +152,7 @@ Partial Public Class Functions
                 xRoot.AppendChild(xElement)
             End If
             xElement = xDom.CreateNode(XmlNodeType.Element, "etd", "Powiat", sEtdNameSpace2)
-            xElement.InnerText = xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0)("Powiat")
+            xElement.InnerText = xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0)("Powiat").ToString
             If Not (IsDBNull(xElement.InnerText)) And xElement.InnerText?.ToString() <> "" Then
                 xRoot.AppendChild(xElement)
             Else
@@ -161,7 +160,7 @@ Partial Public Class Functions
                 xRoot.AppendChild(xElement)
             End If
             xElement = xDom.CreateNode(XmlNodeType.Element, "etd", "Gmina", sEtdNameSpace2)
-            xElement.InnerText = xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0)("Gmina")
+            xElement.InnerText = xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0)("Gmina").ToString
             If Not (IsDBNull(xElement.InnerText)) And xElement.InnerText?.ToString() <> "" Then
                 xRoot.AppendChild(xElement)
             Else
@@ -169,7 +168,7 @@ Partial Public Class Functions
                 xRoot.AppendChild(xElement)
             End If
             xElement = xDom.CreateNode(XmlNodeType.Element, "etd", "Ulica", sEtdNameSpace2)
-            xElement.InnerText = xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0)("Ulica")
+            xElement.InnerText = xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0)("Ulica").ToString
             If Not (IsDBNull(xElement.InnerText)) And xElement.InnerText?.ToString() <> "" Then
                 xRoot.AppendChild(xElement)
             Else
@@ -177,7 +176,7 @@ Partial Public Class Functions
                 xRoot.AppendChild(xElement)
             End If
             xElement = xDom.CreateNode(XmlNodeType.Element, "etd", "NrDomu", sEtdNameSpace2)
-            xElement.InnerText = xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0)("NrDomu")
+            xElement.InnerText = xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0)("NrDomu").ToString
             If Not (IsDBNull(xElement.InnerText)) And xElement.InnerText?.ToString() <> "" Then
                 xRoot.AppendChild(xElement)
             Else
@@ -185,7 +184,7 @@ Partial Public Class Functions
                 xRoot.AppendChild(xElement)
             End If
             xElement = xDom.CreateNode(XmlNodeType.Element, "etd", "Miejscowosc", sEtdNameSpace2)
-            xElement.InnerText = xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0)("Miejscowosc")
+            xElement.InnerText = xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0)("Miejscowosc").ToString
             If Not (IsDBNull(xElement.InnerText)) And xElement.InnerText?.ToString() <> "" Then
                 xRoot.AppendChild(xElement)
             Else
@@ -193,7 +192,7 @@ Partial Public Class Functions
                 xRoot.AppendChild(xElement)
             End If
             xElement = xDom.CreateNode(XmlNodeType.Element, "etd", "KodPocztowy", sEtdNameSpace2)
-            xElement.InnerText = xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0)("KodPocztowy")
+            xElement.InnerText = xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0)("KodPocztowy").ToString
             If Not (IsDBNull(xElement.InnerText)) And xElement.InnerText?.ToString() <> "" Then
                 xRoot.AppendChild(xElement)
             Else
@@ -251,7 +250,7 @@ Partial Public Class Functions
                     xNode.AppendChild(xElement)
                 End If
 
-                If Not (IsDBNull(row("P_3A"))) And row("P_3A").ToString() <> "" Then
+                If Not (IsDBNull(row("P_3B"))) And row("P_3B").ToString() <> "" Then
                     xElement = xDom.CreateNode(XmlNodeType.Element, "P_3B", "")
                     xElement.InnerText = IIf(IsDBNull(row("P_3B")), "", row("P_3B"))
                     xNode.AppendChild(xElement)
@@ -369,7 +368,7 @@ Partial Public Class Functions
                 xElement.InnerText = IIf(IsDBNull(row("P_15")), "", row("P_15").ToString().Replace(",", "."))
                 xNode.AppendChild(xElement)
                 ' rSprz accumulates P_15 across all invoices for the WartoscFaktur control total.
-                rSprz += IIf(IsDBNull(row("P_15")), "", row("P_15"))
+                rSprz += IIf(IsDBNull(row("P_15")), 0, row("P_15"))
 
                 xElement = xDom.CreateNode(XmlNodeType.Element, "P_16", "")
                 ' ToLower turns a .NET Boolean's "True"/"False" into the "true"/"false" form that
@@ -613,47 +612,43 @@ Partial Public Class Functions
                     xNode.AppendChild(xElement)
                 End If
 
-                If Not (IsDBNull(row("P_7"))) Or row("P_7").ToString() <> "" Then
-                    ' P_7 is stripped to ASCII letters, digits, hyphen and slash, so "Item #12
-                    ' (a)" becomes "Item12a". The cleaned value is written back into the caller's
-                    ' DataSet row, not only into the XML.
-                    row("P_7") = Regex.Replace(row("P_7"), "[^A-Za-z0-9\-/]", "")
+                If Not (IsDBNull(row("P_7"))) And row("P_7").ToString() <> "" Then
                     xElement = xDom.CreateNode(XmlNodeType.Element, "P_7", "")
                     xElement.InnerText = IIf(IsDBNull(row("P_7")), "", row("P_7"))
                     xNode.AppendChild(xElement)
                 End If
 
-                If Not (IsDBNull(row("P_8A"))) Or row("P_8A").ToString() <> "" Then
+                If Not (IsDBNull(row("P_8A"))) And row("P_8A").ToString() <> "" Then
                     xElement = xDom.CreateNode(XmlNodeType.Element, "P_8A", "")
                     xElement.InnerText = IIf(IsDBNull(row("P_8A")), "", row("P_8A"))
                     xNode.AppendChild(xElement)
                 End If
 
-                If Not (IsDBNull(row("P_8B"))) Or row("P_8B").ToString() <> "" Then
+                If Not (IsDBNull(row("P_8B"))) And row("P_8B").ToString() <> "" Then
                     xElement = xDom.CreateNode(XmlNodeType.Element, "P_8B", "")
                     xElement.InnerText = IIf(IsDBNull(row("P_8B")), "", row("P_8B"))
                     xNode.AppendChild(xElement)
                 End If
 
-                If Not (IsDBNull(row("P_9A"))) Or row("P_9A").ToString() <> "" Then
+                If Not (IsDBNull(row("P_9A"))) And row("P_9A").ToString() <> "" Then
                     xElement = xDom.CreateNode(XmlNodeType.Element, "P_9A", "")
                     xElement.InnerText = IIf(IsDBNull(row("P_9A")), "", row("P_9A").ToString.Replace(",", "."))
                     xNode.AppendChild(xElement)
                 End If
 
-                If Not (IsDBNull(row("P_9B"))) Or row("P_9B").ToString() <> "" Then
+                If Not (IsDBNull(row("P_9B"))) And row("P_9B").ToString() <> "" Then
                     xElement = xDom.CreateNode(XmlNodeType.Element, "P_9B", "")
                     xElement.InnerText = IIf(IsDBNull(row("P_9B")), "", row("P_9B").ToString.Replace(",", "."))
                     xNode.AppendChild(xElement)
                 End If
 
-                If Not (IsDBNull(row("P_10"))) Or row("P_10").ToString() <> "" Then
+                If Not (IsDBNull(row("P_10"))) And row("P_10").ToString() <> "" Then
                     xElement = xDom.CreateNode(XmlNodeType.Element, "P_10", "")
                     xElement.InnerText = IIf(IsDBNull(row("P_10")), "", row("P_10").ToString.Replace(",", "."))
                     xNode.AppendChild(xElement)
                 End If
 
-                If Not (IsDBNull(row("P_11"))) Or row("P_11").ToString() <> "" Then
+                If Not (IsDBNull(row("P_11"))) And row("P_11").ToString() <> "" Then
                     xElement = xDom.CreateNode(XmlNodeType.Element, "P_11", "")
                     xElement.InnerText = IIf(IsDBNull(row("P_11")), "", row("P_11").ToString.Replace(",", "."))
                     ' rZakupy accumulates P_11 for the WartoscWierszyFaktur control total, and a
@@ -662,7 +657,7 @@ Partial Public Class Functions
                     xNode.AppendChild(xElement)
                 End If
 
-                If Not (IsDBNull(row("P_11A"))) Or row("P_11A").ToString() <> "" Then
+                If Not (IsDBNull(row("P_11A"))) And row("P_11A").ToString() <> "" Then
                     xElement = xDom.CreateNode(XmlNodeType.Element, "P_11A", "")
                     ' A null P_11A is written as "0" instead of an empty element.
                     xElement.InnerText = IIf(IsDBNull(row("P_11A")), "0", row("P_11A").ToString.Replace(",", "."))

@@ -16,6 +16,8 @@ Partial Public Class Functions
             document.Load(reader)
         Catch ex As Exception
             Return ex.Message
+        Finally
+            reader.Close()
         End Try
 
         Return ""

@@ -216,9 +216,8 @@ Partial Public Class Functions
                 root.SelectSingleNode("Deklaracja").AppendChild(eOut)
 
                 root = XMLdoc.SelectSingleNode("JPK/Deklaracja/Naglowek")
-                ' Only an empty string skips this element. A DBNull cannot be converted to String
-                ' for IsNullOrEmpty, so it throws and lands in the catch.
-                If String.IsNullOrEmpty(xIn.Tables("tbl_NaglowekJPK_VAT").Rows(0).Item("KodFormularzaDekl")) = False Then
+                ' An empty string or a DBNull skips this element.
+                If String.IsNullOrEmpty(xIn.Tables("tbl_NaglowekJPK_VAT").Rows(0).Item("KodFormularzaDekl").ToString) = False Then
                     eOut = XMLdoc.CreateNode(XmlNodeType.Element, "KodFormularzaDekl", "")
                     eOut.InnerText = xIn.Tables("tbl_NaglowekJPK_VAT").Rows(0).Item("KodFormularzaDekl")
                     eElem = eOut
@@ -234,13 +233,13 @@ Partial Public Class Functions
                 End If
 
                 root = XMLdoc.SelectSingleNode("JPK/Deklaracja/Naglowek")
-                If String.IsNullOrEmpty(xIn.Tables("tbl_NaglowekJPK_VAT").Rows(0).Item("WariantFormularzaDekl")) = False Then
+                If String.IsNullOrEmpty(xIn.Tables("tbl_NaglowekJPK_VAT").Rows(0).Item("WariantFormularzaDekl").ToString) = False Then
                     eOut = XMLdoc.CreateNode(XmlNodeType.Element, "WariantFormularzaDekl", "")
                     eOut.InnerText = xIn.Tables("tbl_NaglowekJPK_VAT").Rows(0).Item("WariantFormularzaDekl")
                     root.AppendChild(eOut)
                 End If
 
-                If String.IsNullOrEmpty(xIn.Tables("tbl_NaglowekJPK_VAT").Rows(0).Item("Kwartal")) = False Then
+                If String.IsNullOrEmpty(xIn.Tables("tbl_NaglowekJPK_VAT").Rows(0).Item("Kwartal").ToString) = False Then
                     eOut = XMLdoc.CreateNode(XmlNodeType.Element, "Kwartal", "")
                     eOut.InnerText = xIn.Tables("tbl_NaglowekJPK_VAT").Rows(0).Item("Kwartal")
                     root.AppendChild(eOut)
@@ -258,11 +257,11 @@ Partial Public Class Functions
                 ' The text "NULL" and an empty value are both treated as absent.
                 If deklaracjaJPK_VAT.Item(POLE).ToString = "NULL" Or deklaracjaJPK_VAT.Item(POLE).ToString = "" Then
                 Else
-                    ' The value is rounded to a whole number with half-to-even rounding: "1234,56"
-                    ' gives 1235 and "1234,50" gives 1234. The text "NULL" and an empty value
+                    ' The value is rounded to a whole number, halves up: "1234,50" gives 1235
+                    ' and "1234,49" gives 1234. The text "NULL" and an empty value
                     ' (DBNull prints as "") leave the element out of PozycjeSzczegolowe
                     ' altogether.
-                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0).ToString.Replace(",", ".")
+                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     eOut.AppendChild(eElem)
                 End If
 
@@ -270,7 +269,7 @@ Partial Public Class Functions
                 eElem = XMLdoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If deklaracjaJPK_VAT.Item(POLE).ToString = "NULL" Or deklaracjaJPK_VAT.Item(POLE).ToString = "" Then
                 Else
-                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0).ToString.Replace(",", ".")
+                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     eOut.AppendChild(eElem)
                 End If
 
@@ -279,7 +278,7 @@ Partial Public Class Functions
                 If deklaracjaJPK_VAT.Item(POLE).ToString = "NULL" Or deklaracjaJPK_VAT.Item(POLE).ToString = "" Then
 
                 Else
-                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0).ToString.Replace(",", ".")
+                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     eOut.AppendChild(eElem)
                 End If
 
@@ -287,7 +286,7 @@ Partial Public Class Functions
                 eElem = XMLdoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If deklaracjaJPK_VAT.Item(POLE).ToString = "NULL" Or deklaracjaJPK_VAT.Item(POLE).ToString = "" Then
                 Else
-                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0).ToString.Replace(",", ".")
+                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     eOut.AppendChild(eElem)
                 End If
 
@@ -295,7 +294,7 @@ Partial Public Class Functions
                 eElem = XMLdoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If deklaracjaJPK_VAT.Item(POLE).ToString = "NULL" Or deklaracjaJPK_VAT.Item(POLE).ToString = "" Then
                 Else
-                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0).ToString.Replace(",", ".")
+                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     eOut.AppendChild(eElem)
                 End If
 
@@ -303,7 +302,7 @@ Partial Public Class Functions
                 eElem = XMLdoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If deklaracjaJPK_VAT.Item(POLE).ToString = "NULL" Or deklaracjaJPK_VAT.Item(POLE).ToString = "" Then
                 Else
-                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0).ToString.Replace(",", ".")
+                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     eOut.AppendChild(eElem)
                 End If
 
@@ -311,7 +310,7 @@ Partial Public Class Functions
                 eElem = XMLdoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If deklaracjaJPK_VAT.Item(POLE).ToString = "NULL" Or deklaracjaJPK_VAT.Item(POLE).ToString = "" Then
                 Else
-                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0).ToString.Replace(",", ".")
+                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     eOut.AppendChild(eElem)
                 End If
 
@@ -319,7 +318,7 @@ Partial Public Class Functions
                 eElem = XMLdoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If deklaracjaJPK_VAT.Item(POLE).ToString = "NULL" Or deklaracjaJPK_VAT.Item(POLE).ToString = "" Then
                 Else
-                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0).ToString.Replace(",", ".")
+                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     eOut.AppendChild(eElem)
                 End If
 
@@ -327,7 +326,7 @@ Partial Public Class Functions
                 eElem = XMLdoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If deklaracjaJPK_VAT.Item(POLE).ToString = "NULL" Or deklaracjaJPK_VAT.Item(POLE).ToString = "" Then
                 Else
-                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0).ToString.Replace(",", ".")
+                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     eOut.AppendChild(eElem)
                 End If
 
@@ -335,7 +334,7 @@ Partial Public Class Functions
                 eElem = XMLdoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If deklaracjaJPK_VAT.Item(POLE).ToString = "NULL" Or deklaracjaJPK_VAT.Item(POLE).ToString = "" Then
                 Else
-                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0).ToString.Replace(",", ".")
+                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     eOut.AppendChild(eElem)
                 End If
 
@@ -344,7 +343,7 @@ Partial Public Class Functions
                 eElem = XMLdoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If deklaracjaJPK_VAT.Item(POLE).ToString = "NULL" Or deklaracjaJPK_VAT.Item(POLE).ToString = "" Then
                 Else
-                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0).ToString.Replace(",", ".")
+                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     eOut.AppendChild(eElem)
                 End If
 
@@ -353,7 +352,7 @@ Partial Public Class Functions
                 If deklaracjaJPK_VAT.Item(POLE).ToString = "NULL" Or deklaracjaJPK_VAT.Item(POLE).ToString = "" Then
                     eElem.InnerText = "0"
                 Else
-                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0).ToString.Replace(",", ".")
+                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     eOut.AppendChild(eElem)
                 End If
 
@@ -361,7 +360,7 @@ Partial Public Class Functions
                 eElem = XMLdoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If deklaracjaJPK_VAT.Item(POLE).ToString = "NULL" Or deklaracjaJPK_VAT.Item(POLE).ToString = "" Then
                 Else
-                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0).ToString.Replace(",", ".")
+                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     eOut.AppendChild(eElem)
                 End If
 
@@ -369,7 +368,7 @@ Partial Public Class Functions
                 eElem = XMLdoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If deklaracjaJPK_VAT.Item(POLE).ToString = "NULL" Or deklaracjaJPK_VAT.Item(POLE).ToString = "" Then
                 Else
-                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0).ToString.Replace(",", ".")
+                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     eOut.AppendChild(eElem)
                 End If
 
@@ -377,7 +376,7 @@ Partial Public Class Functions
                 eElem = XMLdoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If deklaracjaJPK_VAT.Item(POLE).ToString = "NULL" Or deklaracjaJPK_VAT.Item(POLE).ToString = "" Then
                 Else
-                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0).ToString.Replace(",", ".")
+                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     eOut.AppendChild(eElem)
                 End If
 
@@ -385,7 +384,7 @@ Partial Public Class Functions
                 eElem = XMLdoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If deklaracjaJPK_VAT.Item(POLE).ToString = "NULL" Or deklaracjaJPK_VAT.Item(POLE).ToString = "" Then
                 Else
-                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0).ToString.Replace(",", ".")
+                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     eOut.AppendChild(eElem)
                 End If
 
@@ -393,7 +392,7 @@ Partial Public Class Functions
                 eElem = XMLdoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If deklaracjaJPK_VAT.Item(POLE).ToString = "NULL" Or deklaracjaJPK_VAT.Item(POLE).ToString = "" Then
                 Else
-                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0).ToString.Replace(",", ".")
+                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     eOut.AppendChild(eElem)
                 End If
 
@@ -401,7 +400,7 @@ Partial Public Class Functions
                 eElem = XMLdoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If deklaracjaJPK_VAT.Item(POLE).ToString = "NULL" Or deklaracjaJPK_VAT.Item(POLE).ToString = "" Then
                 Else
-                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0).ToString.Replace(",", ".")
+                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     eOut.AppendChild(eElem)
                 End If
 
@@ -409,7 +408,7 @@ Partial Public Class Functions
                 eElem = XMLdoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If deklaracjaJPK_VAT.Item(POLE).ToString = "NULL" Or deklaracjaJPK_VAT.Item(POLE).ToString = "" Then
                 Else
-                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0).ToString.Replace(",", ".")
+                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     eOut.AppendChild(eElem)
                 End If
 
@@ -417,7 +416,7 @@ Partial Public Class Functions
                 eElem = XMLdoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If deklaracjaJPK_VAT.Item(POLE).ToString = "NULL" Or deklaracjaJPK_VAT.Item(POLE).ToString = "" Then
                 Else
-                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0).ToString.Replace(",", ".")
+                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     eOut.AppendChild(eElem)
                 End If
 
@@ -425,7 +424,7 @@ Partial Public Class Functions
                 eElem = XMLdoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If deklaracjaJPK_VAT.Item(POLE).ToString = "NULL" Or deklaracjaJPK_VAT.Item(POLE).ToString = "" Then
                 Else
-                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0).ToString.Replace(",", ".")
+                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     eOut.AppendChild(eElem)
                 End If
 
@@ -434,7 +433,7 @@ Partial Public Class Functions
                 If deklaracjaJPK_VAT.Item(POLE).ToString = "NULL" Or deklaracjaJPK_VAT.Item(POLE).ToString = "" Then
                     eElem.InnerText = "0"
                 Else
-                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0).ToString.Replace(",", ".")
+                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     eOut.AppendChild(eElem)
                 End If
 
@@ -442,7 +441,7 @@ Partial Public Class Functions
                 eElem = XMLdoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If deklaracjaJPK_VAT.Item(POLE).ToString = "NULL" Or deklaracjaJPK_VAT.Item(POLE).ToString = "" Then
                 Else
-                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0).ToString.Replace(",", ".")
+                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     eOut.AppendChild(eElem)
                 End If
 
@@ -450,7 +449,7 @@ Partial Public Class Functions
                 eElem = XMLdoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If deklaracjaJPK_VAT.Item(POLE).ToString = "NULL" Or deklaracjaJPK_VAT.Item(POLE).ToString = "" Then
                 Else
-                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0).ToString.Replace(",", ".")
+                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     eOut.AppendChild(eElem)
                 End If
 
@@ -458,7 +457,7 @@ Partial Public Class Functions
                 eElem = XMLdoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If deklaracjaJPK_VAT.Item(POLE).ToString = "NULL" Or deklaracjaJPK_VAT.Item(POLE).ToString = "" Then
                 Else
-                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0).ToString.Replace(",", ".")
+                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     eOut.AppendChild(eElem)
                 End If
 
@@ -466,14 +465,14 @@ Partial Public Class Functions
                 eElem = XMLdoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If deklaracjaJPK_VAT.Item(POLE).ToString = "NULL" Or deklaracjaJPK_VAT.Item(POLE).ToString = "" Then
                 Else
-                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0).ToString.Replace(",", ".")
+                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     eOut.AppendChild(eElem)
                 End If
                 POLE = "P_36"
                 eElem = XMLdoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If deklaracjaJPK_VAT.Item(POLE).ToString = "NULL" Or deklaracjaJPK_VAT.Item(POLE).ToString = "" Then
                 Else
-                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0).ToString.Replace(",", ".")
+                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     eOut.AppendChild(eElem)
                 End If
 
@@ -481,7 +480,7 @@ Partial Public Class Functions
                 eElem = XMLdoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If deklaracjaJPK_VAT.Item(POLE).ToString = "NULL" Or deklaracjaJPK_VAT.Item(POLE).ToString = "" Then
                 Else
-                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0).ToString.Replace(",", ".")
+                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     eOut.AppendChild(eElem)
                 End If
 
@@ -489,7 +488,7 @@ Partial Public Class Functions
                 eElem = XMLdoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If deklaracjaJPK_VAT.Item(POLE).ToString = "NULL" Or deklaracjaJPK_VAT.Item(POLE).ToString = "" Then
                 Else
-                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0).ToString.Replace(",", ".")
+                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     eOut.AppendChild(eElem)
                 End If
 
@@ -497,7 +496,7 @@ Partial Public Class Functions
                 eElem = XMLdoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If deklaracjaJPK_VAT.Item(POLE).ToString = "NULL" Or deklaracjaJPK_VAT.Item(POLE).ToString = "" Then
                 Else
-                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0).ToString.Replace(",", ".")
+                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     eOut.AppendChild(eElem)
                 End If
 
@@ -505,7 +504,7 @@ Partial Public Class Functions
                 eElem = XMLdoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If deklaracjaJPK_VAT.Item(POLE).ToString = "NULL" Or deklaracjaJPK_VAT.Item(POLE).ToString = "" Then
                 Else
-                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0).ToString.Replace(",", ".")
+                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     eOut.AppendChild(eElem)
                 End If
 
@@ -513,7 +512,7 @@ Partial Public Class Functions
                 eElem = XMLdoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If deklaracjaJPK_VAT.Item(POLE).ToString = "NULL" Or deklaracjaJPK_VAT.Item(POLE).ToString = "" Then
                 Else
-                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0).ToString.Replace(",", ".")
+                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     eOut.AppendChild(eElem)
                 End If
 
@@ -521,7 +520,7 @@ Partial Public Class Functions
                 eElem = XMLdoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If deklaracjaJPK_VAT.Item(POLE).ToString = "NULL" Or deklaracjaJPK_VAT.Item(POLE).ToString = "" Then
                 Else
-                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0).ToString.Replace(",", ".")
+                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     eOut.AppendChild(eElem)
                 End If
 
@@ -529,7 +528,7 @@ Partial Public Class Functions
                 eElem = XMLdoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If deklaracjaJPK_VAT.Item(POLE).ToString = "NULL" Or deklaracjaJPK_VAT.Item(POLE).ToString = "" Then
                 Else
-                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0).ToString.Replace(",", ".")
+                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     eOut.AppendChild(eElem)
                 End If
 
@@ -537,7 +536,7 @@ Partial Public Class Functions
                 eElem = XMLdoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If deklaracjaJPK_VAT.Item(POLE).ToString = "NULL" Or deklaracjaJPK_VAT.Item(POLE).ToString = "" Then
                 Else
-                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0).ToString.Replace(",", ".")
+                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     eOut.AppendChild(eElem)
                 End If
 
@@ -545,7 +544,7 @@ Partial Public Class Functions
                 eElem = XMLdoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If deklaracjaJPK_VAT.Item(POLE).ToString = "NULL" Or deklaracjaJPK_VAT.Item(POLE).ToString = "" Then
                 Else
-                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0).ToString.Replace(",", ".")
+                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     eOut.AppendChild(eElem)
                 End If
 
@@ -554,7 +553,7 @@ Partial Public Class Functions
                 eElem = XMLdoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If deklaracjaJPK_VAT.Item(POLE).ToString = "NULL" Or deklaracjaJPK_VAT.Item(POLE).ToString = "" Then
                 Else
-                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0).ToString.Replace(",", ".")
+                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     eOut.AppendChild(eElem)
                 End If
 
@@ -562,7 +561,7 @@ Partial Public Class Functions
                 eElem = XMLdoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If deklaracjaJPK_VAT.Item(POLE).ToString = "NULL" Or deklaracjaJPK_VAT.Item(POLE).ToString = "" Then
                 Else
-                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0).ToString.Replace(",", ".")
+                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     eOut.AppendChild(eElem)
                 End If
 
@@ -571,7 +570,7 @@ Partial Public Class Functions
                 eElem = XMLdoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If deklaracjaJPK_VAT.Item(POLE).ToString = "NULL" Or deklaracjaJPK_VAT.Item(POLE).ToString = "" Then
                 Else
-                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0).ToString.Replace(",", ".")
+                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     eOut.AppendChild(eElem)
                 End If
 
@@ -580,7 +579,7 @@ Partial Public Class Functions
                 eElem = XMLdoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If deklaracjaJPK_VAT.Item(POLE).ToString = "NULL" Or deklaracjaJPK_VAT.Item(POLE).ToString = "" Then
                 Else
-                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0).ToString.Replace(",", ".")
+                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     eOut.AppendChild(eElem)
                 End If
 
@@ -589,14 +588,14 @@ Partial Public Class Functions
                 eElem = XMLdoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If deklaracjaJPK_VAT.Item(POLE).ToString = "NULL" Or deklaracjaJPK_VAT.Item(POLE).ToString = "" Then
                 Else
-                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0).ToString.Replace(",", ".")
+                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     eOut.AppendChild(eElem)
                 End If
                 POLE = "P_51"
                 eElem = XMLdoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If deklaracjaJPK_VAT.Item(POLE).ToString = "NULL" Or deklaracjaJPK_VAT.Item(POLE).ToString = "" Then
                 Else
-                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0).ToString.Replace(",", ".")
+                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     eOut.AppendChild(eElem)
                 End If
 
@@ -604,7 +603,7 @@ Partial Public Class Functions
                 eElem = XMLdoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If deklaracjaJPK_VAT.Item(POLE).ToString = "NULL" Or deklaracjaJPK_VAT.Item(POLE).ToString = "" Then
                 Else
-                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0).ToString.Replace(",", ".")
+                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     eOut.AppendChild(eElem)
                 End If
 
@@ -612,14 +611,14 @@ Partial Public Class Functions
                 eElem = XMLdoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If deklaracjaJPK_VAT.Item(POLE).ToString = "NULL" Or deklaracjaJPK_VAT.Item(POLE).ToString = "" Then
                 Else
-                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0).ToString.Replace(",", ".")
+                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     eOut.AppendChild(eElem)
                 End If
                 POLE = "P_54"
                 eElem = XMLdoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If deklaracjaJPK_VAT.Item(POLE).ToString = "NULL" Or deklaracjaJPK_VAT.Item(POLE).ToString = "" Then
                 Else
-                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0).ToString.Replace(",", ".")
+                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     eOut.AppendChild(eElem)
                 End If
                 POLE = "P_55"
@@ -666,7 +665,7 @@ Partial Public Class Functions
                 eElem = XMLdoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If deklaracjaJPK_VAT.Item(POLE).ToString = "NULL" Or deklaracjaJPK_VAT.Item(POLE).ToString = "" Then
                 Else
-                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0).ToString.Replace(",", ".")
+                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     eOut.AppendChild(eElem)
                 End If
 
@@ -685,7 +684,7 @@ Partial Public Class Functions
                 eElem = XMLdoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If deklaracjaJPK_VAT.Item(POLE).ToString = "NULL" Or deklaracjaJPK_VAT.Item(POLE).ToString = "" Then
                 Else
-                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0).ToString.Replace(",", ".")
+                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     eOut.AppendChild(eElem)
                 End If
 
@@ -731,7 +730,7 @@ Partial Public Class Functions
                 eElem = XMLdoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If deklaracjaJPK_VAT.Item(POLE).ToString = "NULL" Or deklaracjaJPK_VAT.Item(POLE).ToString = "" Then
                 Else
-                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0).ToString.Replace(",", ".")
+                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     eOut.AppendChild(eElem)
                 End If
 
@@ -739,7 +738,7 @@ Partial Public Class Functions
                 eElem = XMLdoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If deklaracjaJPK_VAT.Item(POLE).ToString = "NULL" Or deklaracjaJPK_VAT.Item(POLE).ToString = "" Then
                 Else
-                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0).ToString.Replace(",", ".")
+                    eElem.InnerText = Math.Round(Convert.ToDecimal(deklaracjaJPK_VAT.Item(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     eOut.AppendChild(eElem)
                 End If
 

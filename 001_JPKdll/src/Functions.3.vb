@@ -266,7 +266,7 @@ Partial Public Class Functions
                 xmlElement = xmlDoc.SelectSingleNode("JPK/Deklaracja/Naglowek")
 
                 'pole opcjonalne
-                If Not String.IsNullOrEmpty(xIn.Tables("tbl_NaglowekJPK_VAT").Rows(0).Item("KodFormularzaDekl")) Then
+                If Not String.IsNullOrEmpty(xIn.Tables("tbl_NaglowekJPK_VAT").Rows(0).Item("KodFormularzaDekl").ToString) Then
 
                     xmlBase = xmlDoc.CreateNode(XmlNodeType.Element, "KodFormularzaDekl", "")
                     xmlBase.InnerText = xIn.Tables("tbl_NaglowekJPK_VAT").Rows(0).Item("KodFormularzaDekl")
@@ -282,7 +282,7 @@ Partial Public Class Functions
                 xmlElement = xmlDoc.SelectSingleNode("JPK/Deklaracja/Naglowek")
 
                 'pole opcjonalne
-                If Not String.IsNullOrEmpty(xIn.Tables("tbl_NaglowekJPK_VAT").Rows(0).Item("WariantFormularzaDekl")) Then
+                If Not String.IsNullOrEmpty(xIn.Tables("tbl_NaglowekJPK_VAT").Rows(0).Item("WariantFormularzaDekl").ToString) Then
                     xmlBase = xmlDoc.CreateNode(XmlNodeType.Element, "WariantFormularzaDekl", "")
                     xmlBase.InnerText = xIn.Tables("tbl_NaglowekJPK_VAT").Rows(0).Item("WariantFormularzaDekl")
                     xmlElement.AppendChild(xmlBase)
@@ -290,7 +290,7 @@ Partial Public Class Functions
 
                 'kwartał
 
-                If Not String.IsNullOrEmpty(xIn.Tables("tbl_NaglowekJPK_VAT").Rows(0).Item("Kwartal")) Then
+                If Not String.IsNullOrEmpty(xIn.Tables("tbl_NaglowekJPK_VAT").Rows(0).Item("Kwartal").ToString) Then
                     xmlBase = xmlDoc.CreateNode(XmlNodeType.Element, "Kwartal", "")
                     xmlBase.InnerText = xIn.Tables("tbl_NaglowekJPK_VAT").Rows(0).Item("Kwartal")
                     xmlElement.AppendChild(xmlBase)
@@ -309,12 +309,12 @@ Partial Public Class Functions
                 xmlBase = xmlDoc.CreateNode(XmlNodeType.Element, POLE, "")
                 ' Every amount field in this block follows the same rule. The text "NULL" or an
                 ' empty value leaves the element out, and DBNull also gives "". Anything else is
-                ' parsed in the current culture and rounded to a whole number with banker's
-                ' rounding, so 1234.5 gives 1234 and 1235.5 gives 1236. Text that is not a number
+                ' parsed in the current culture and rounded to a whole number, halves up, so
+                ' 1234.5 gives 1235 and 1234.49 gives 1234. Text that is not a number
                 ' throws and aborts the Deklaracja section.
                 If vtSprzedaz(POLE).ToString = "NULL" Or vtSprzedaz(POLE).ToString = "" Then
                 Else
-                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0).ToString.Replace(",", ".")
+                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     xmlChild.AppendChild(xmlBase)
                 End If
 
@@ -322,70 +322,70 @@ Partial Public Class Functions
                 xmlBase = xmlDoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If vtSprzedaz(POLE).ToString = "NULL" Or vtSprzedaz(POLE).ToString = "" Then
                 Else
-                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0).ToString.Replace(",", ".")
+                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     xmlChild.AppendChild(xmlBase)
                 End If
                 POLE = "P_12"
                 xmlBase = xmlDoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If vtSprzedaz(POLE).ToString = "NULL" Or vtSprzedaz(POLE).ToString = "" Then
                 Else
-                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0).ToString.Replace(",", ".")
+                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     xmlChild.AppendChild(xmlBase)
                 End If
                 POLE = "P_13"
                 xmlBase = xmlDoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If vtSprzedaz(POLE).ToString = "NULL" Or vtSprzedaz(POLE).ToString = "" Then
                 Else
-                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0).ToString.Replace(",", ".")
+                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     xmlChild.AppendChild(xmlBase)
                 End If
                 POLE = "P_14"
                 xmlBase = xmlDoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If vtSprzedaz(POLE).ToString = "NULL" Or vtSprzedaz(POLE).ToString = "" Then
                 Else
-                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0).ToString.Replace(",", ".")
+                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     xmlChild.AppendChild(xmlBase)
                 End If
                 POLE = "P_15"
                 xmlBase = xmlDoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If vtSprzedaz(POLE).ToString = "NULL" Or vtSprzedaz(POLE).ToString = "" Then
                 Else
-                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0).ToString.Replace(",", ".")
+                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     xmlChild.AppendChild(xmlBase)
                 End If
                 POLE = "P_16"
                 xmlBase = xmlDoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If vtSprzedaz(POLE).ToString = "NULL" Or vtSprzedaz(POLE).ToString = "" Then
                 Else
-                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0).ToString.Replace(",", ".")
+                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     xmlChild.AppendChild(xmlBase)
                 End If
                 POLE = "P_17"
                 xmlBase = xmlDoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If vtSprzedaz(POLE).ToString = "NULL" Or vtSprzedaz(POLE).ToString = "" Then
                 Else
-                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0).ToString.Replace(",", ".")
+                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     xmlChild.AppendChild(xmlBase)
                 End If
                 POLE = "P_18"
                 xmlBase = xmlDoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If vtSprzedaz(POLE).ToString = "NULL" Or vtSprzedaz(POLE).ToString = "" Then
                 Else
-                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0).ToString.Replace(",", ".")
+                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     xmlChild.AppendChild(xmlBase)
                 End If
                 POLE = "P_19"
                 xmlBase = xmlDoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If vtSprzedaz(POLE).ToString = "NULL" Or vtSprzedaz(POLE).ToString = "" Then
                 Else
-                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0).ToString.Replace(",", ".")
+                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     xmlChild.AppendChild(xmlBase)
                 End If
                 POLE = "P_20"
                 xmlBase = xmlDoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If vtSprzedaz(POLE).ToString = "NULL" Or vtSprzedaz(POLE).ToString = "" Then
                 Else
-                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0).ToString.Replace(",", ".")
+                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     xmlChild.AppendChild(xmlBase)
                 End If
                 POLE = "P_21"
@@ -393,70 +393,70 @@ Partial Public Class Functions
                 If vtSprzedaz(POLE).ToString = "NULL" Or vtSprzedaz(POLE).ToString = "" Then
                     xmlBase.InnerText = "0"
                 Else
-                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0).ToString.Replace(",", ".")
+                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     xmlChild.AppendChild(xmlBase)
                 End If
                 POLE = "P_22"
                 xmlBase = xmlDoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If vtSprzedaz(POLE).ToString = "NULL" Or vtSprzedaz(POLE).ToString = "" Then
                 Else
-                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0).ToString.Replace(",", ".")
+                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     xmlChild.AppendChild(xmlBase)
                 End If
                 POLE = "P_23"
                 xmlBase = xmlDoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If vtSprzedaz(POLE).ToString = "NULL" Or vtSprzedaz(POLE).ToString = "" Then
                 Else
-                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0).ToString.Replace(",", ".")
+                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     xmlChild.AppendChild(xmlBase)
                 End If
                 POLE = "P_24"
                 xmlBase = xmlDoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If vtSprzedaz(POLE).ToString = "NULL" Or vtSprzedaz(POLE).ToString = "" Then
                 Else
-                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0).ToString.Replace(",", ".")
+                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     xmlChild.AppendChild(xmlBase)
                 End If
                 POLE = "P_25"
                 xmlBase = xmlDoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If vtSprzedaz(POLE).ToString = "NULL" Or vtSprzedaz(POLE).ToString = "" Then
                 Else
-                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0).ToString.Replace(",", ".")
+                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     xmlChild.AppendChild(xmlBase)
                 End If
                 POLE = "P_26"
                 xmlBase = xmlDoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If vtSprzedaz(POLE).ToString = "NULL" Or vtSprzedaz(POLE).ToString = "" Then
                 Else
-                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0).ToString.Replace(",", ".")
+                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     xmlChild.AppendChild(xmlBase)
                 End If
                 POLE = "P_27"
                 xmlBase = xmlDoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If vtSprzedaz(POLE).ToString = "NULL" Or vtSprzedaz(POLE).ToString = "" Then
                 Else
-                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0).ToString.Replace(",", ".")
+                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     xmlChild.AppendChild(xmlBase)
                 End If
                 POLE = "P_28"
                 xmlBase = xmlDoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If vtSprzedaz(POLE).ToString = "NULL" Or vtSprzedaz(POLE).ToString = "" Then
                 Else
-                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0).ToString.Replace(",", ".")
+                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     xmlChild.AppendChild(xmlBase)
                 End If
                 POLE = "P_29"
                 xmlBase = xmlDoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If vtSprzedaz(POLE).ToString = "NULL" Or vtSprzedaz(POLE).ToString = "" Then
                 Else
-                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0).ToString.Replace(",", ".")
+                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     xmlChild.AppendChild(xmlBase)
                 End If
                 POLE = "P_30"
                 xmlBase = xmlDoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If vtSprzedaz(POLE).ToString = "NULL" Or vtSprzedaz(POLE).ToString = "" Then
                 Else
-                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0).ToString.Replace(",", ".")
+                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     xmlChild.AppendChild(xmlBase)
                 End If
                 POLE = "P_31"
@@ -464,28 +464,28 @@ Partial Public Class Functions
                 If vtSprzedaz(POLE).ToString = "NULL" Or vtSprzedaz(POLE).ToString = "" Then
                     xmlBase.InnerText = "0"
                 Else
-                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0).ToString.Replace(",", ".")
+                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     xmlChild.AppendChild(xmlBase)
                 End If
                 POLE = "P_32"
                 xmlBase = xmlDoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If vtSprzedaz(POLE).ToString = "NULL" Or vtSprzedaz(POLE).ToString = "" Then
                 Else
-                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0).ToString.Replace(",", ".")
+                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     xmlChild.AppendChild(xmlBase)
                 End If
                 POLE = "P_33"
                 xmlBase = xmlDoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If vtSprzedaz(POLE).ToString = "NULL" Or vtSprzedaz(POLE).ToString = "" Then
                 Else
-                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0).ToString.Replace(",", ".")
+                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     xmlChild.AppendChild(xmlBase)
                 End If
                 POLE = "P_34"
                 xmlBase = xmlDoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If vtSprzedaz(POLE).ToString = "NULL" Or vtSprzedaz(POLE).ToString = "" Then
                 Else
-                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0).ToString.Replace(",", ".")
+                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     xmlChild.AppendChild(xmlBase)
                 End If
 
@@ -493,7 +493,7 @@ Partial Public Class Functions
                 xmlBase = xmlDoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If vtSprzedaz(POLE).ToString = "NULL" Or vtSprzedaz(POLE).ToString = "" Then
                 Else
-                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0).ToString.Replace(",", ".")
+                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     xmlChild.AppendChild(xmlBase)
                 End If
 
@@ -501,7 +501,7 @@ Partial Public Class Functions
                 xmlBase = xmlDoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If vtSprzedaz(POLE).ToString = "NULL" Or vtSprzedaz(POLE).ToString = "" Then
                 Else
-                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0).ToString.Replace(",", ".")
+                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     xmlChild.AppendChild(xmlBase)
                 End If
 
@@ -509,7 +509,7 @@ Partial Public Class Functions
                 xmlBase = xmlDoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If vtSprzedaz(POLE).ToString = "NULL" Or vtSprzedaz(POLE).ToString = "" Then
                 Else
-                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0).ToString.Replace(",", ".")
+                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     xmlChild.AppendChild(xmlBase)
                 End If
 
@@ -517,7 +517,7 @@ Partial Public Class Functions
                 xmlBase = xmlDoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If vtSprzedaz(POLE).ToString = "NULL" Or vtSprzedaz(POLE).ToString = "" Then
                 Else
-                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0).ToString.Replace(",", ".")
+                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     xmlChild.AppendChild(xmlBase)
                 End If
 
@@ -525,7 +525,7 @@ Partial Public Class Functions
                 xmlBase = xmlDoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If vtSprzedaz(POLE).ToString = "NULL" Or vtSprzedaz(POLE).ToString = "" Then
                 Else
-                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0).ToString.Replace(",", ".")
+                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     xmlChild.AppendChild(xmlBase)
                 End If
 
@@ -533,7 +533,7 @@ Partial Public Class Functions
                 xmlBase = xmlDoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If vtSprzedaz(POLE).ToString = "NULL" Or vtSprzedaz(POLE).ToString = "" Then
                 Else
-                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0).ToString.Replace(",", ".")
+                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     xmlChild.AppendChild(xmlBase)
                 End If
 
@@ -541,7 +541,7 @@ Partial Public Class Functions
                 xmlBase = xmlDoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If vtSprzedaz(POLE).ToString = "NULL" Or vtSprzedaz(POLE).ToString = "" Then
                 Else
-                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0).ToString.Replace(",", ".")
+                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     xmlChild.AppendChild(xmlBase)
                 End If
 
@@ -551,91 +551,91 @@ Partial Public Class Functions
                 xmlBase = xmlDoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If vtSprzedaz(POLE).ToString = "NULL" Or vtSprzedaz(POLE).ToString = "" Then
                 Else
-                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0).ToString.Replace(",", ".")
+                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     xmlChild.AppendChild(xmlBase)
                 End If
                 POLE = "P_43"
                 xmlBase = xmlDoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If vtSprzedaz(POLE).ToString = "NULL" Or vtSprzedaz(POLE).ToString = "" Then
                 Else
-                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0).ToString.Replace(",", ".")
+                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     xmlChild.AppendChild(xmlBase)
                 End If
                 POLE = "P_44"
                 xmlBase = xmlDoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If vtSprzedaz(POLE).ToString = "NULL" Or vtSprzedaz(POLE).ToString = "" Then
                 Else
-                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0).ToString.Replace(",", ".")
+                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     xmlChild.AppendChild(xmlBase)
                 End If
                 POLE = "P_45"
                 xmlBase = xmlDoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If vtSprzedaz(POLE).ToString = "NULL" Or vtSprzedaz(POLE).ToString = "" Then
                 Else
-                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0).ToString.Replace(",", ".")
+                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     xmlChild.AppendChild(xmlBase)
                 End If
                 POLE = "P_46"
                 xmlBase = xmlDoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If vtSprzedaz(POLE).ToString = "NULL" Or vtSprzedaz(POLE).ToString = "" Then
                 Else
-                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0).ToString.Replace(",", ".")
+                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     xmlChild.AppendChild(xmlBase)
                 End If
                 POLE = "P_47"
                 xmlBase = xmlDoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If vtSprzedaz(POLE).ToString = "NULL" Or vtSprzedaz(POLE).ToString = "" Then
                 Else
-                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0).ToString.Replace(",", ".")
+                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     xmlChild.AppendChild(xmlBase)
                 End If
                 POLE = "P_48"
                 xmlBase = xmlDoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If vtSprzedaz(POLE).ToString = "NULL" Or vtSprzedaz(POLE).ToString = "" Then
                 Else
-                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0).ToString.Replace(",", ".")
+                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     xmlChild.AppendChild(xmlBase)
                 End If
                 POLE = "P_49"
                 xmlBase = xmlDoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If vtSprzedaz(POLE).ToString = "NULL" Or vtSprzedaz(POLE).ToString = "" Then
                 Else
-                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0).ToString.Replace(",", ".")
+                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     xmlChild.AppendChild(xmlBase)
                 End If
                 POLE = "P_50"
                 xmlBase = xmlDoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If vtSprzedaz(POLE).ToString = "NULL" Or vtSprzedaz(POLE).ToString = "" Then
                 Else
-                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0).ToString.Replace(",", ".")
+                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     xmlChild.AppendChild(xmlBase)
                 End If
                 POLE = "P_51"
                 xmlBase = xmlDoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If vtSprzedaz(POLE).ToString = "NULL" Or vtSprzedaz(POLE).ToString = "" Then
                 Else
-                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0).ToString.Replace(",", ".")
+                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     xmlChild.AppendChild(xmlBase)
                 End If
                 POLE = "P_52"
                 xmlBase = xmlDoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If vtSprzedaz(POLE).ToString = "NULL" Or vtSprzedaz(POLE).ToString = "" Then
                 Else
-                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0).ToString.Replace(",", ".")
+                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     xmlChild.AppendChild(xmlBase)
                 End If
                 POLE = "P_53"
                 xmlBase = xmlDoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If vtSprzedaz(POLE).ToString = "NULL" Or vtSprzedaz(POLE).ToString = "" Then
                 Else
-                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0).ToString.Replace(",", ".")
+                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     xmlChild.AppendChild(xmlBase)
                 End If
                 POLE = "P_54"
                 xmlBase = xmlDoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If vtSprzedaz(POLE).ToString = "NULL" Or vtSprzedaz(POLE).ToString = "" Then
                 Else
-                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0).ToString.Replace(",", ".")
+                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     xmlChild.AppendChild(xmlBase)
                 End If
                 POLE = "P_540"
@@ -699,7 +699,7 @@ Partial Public Class Functions
                 xmlBase = xmlDoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If vtSprzedaz(POLE).ToString = "NULL" Or vtSprzedaz(POLE).ToString = "" Then
                 Else
-                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0).ToString.Replace(",", ".")
+                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     xmlChild.AppendChild(xmlBase)
                 End If
 
@@ -717,7 +717,7 @@ Partial Public Class Functions
                 xmlBase = xmlDoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If vtSprzedaz(POLE).ToString = "NULL" Or vtSprzedaz(POLE).ToString = "" Then
                 Else
-                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0).ToString.Replace(",", ".")
+                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     xmlChild.AppendChild(xmlBase)
                 End If
 
@@ -770,14 +770,14 @@ Partial Public Class Functions
                 xmlBase = xmlDoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If vtSprzedaz(POLE).ToString = "NULL" Or vtSprzedaz(POLE).ToString = "" Then
                 Else
-                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0).ToString.Replace(",", ".")
+                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     xmlChild.AppendChild(xmlBase)
                 End If
                 POLE = "P_69"
                 xmlBase = xmlDoc.CreateNode(XmlNodeType.Element, POLE, "")
                 If vtSprzedaz(POLE).ToString = "NULL" Or vtSprzedaz(POLE).ToString = "" Then
                 Else
-                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0).ToString.Replace(",", ".")
+                    xmlBase.InnerText = Math.Round(Convert.ToDecimal(vtSprzedaz(POLE).ToString), 0, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                     xmlChild.AppendChild(xmlBase)
                 End If
 

@@ -199,7 +199,7 @@ Partial Public Class Functions
                     ' Email is written only when it is longer than 5 characters. Shorter values
                     ' are left out rather than written empty.
                     If xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0).Item("Email").ToString.Length > 5 Then
-                        oNode = xdoc.CreateNode(XmlNodeType.Element, "etd", "Email", "")
+                        oNode = xdoc.CreateNode(XmlNodeType.Element, "etd", "Email", aa)
                         oNode.InnerText = IIf(IsDBNull(xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0).Item("Email")), "", xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0).Item("Email"))
                         oSzczegoly.AppendChild(oNode)
                     End If
@@ -208,7 +208,7 @@ Partial Public Class Functions
                 ' Telefon is written only when non-null. An empty string still produces an empty
                 ' element.
                 If IsDBNull(xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0).Item("Telefon")) = False Then
-                    oNode = xdoc.CreateNode(XmlNodeType.Element, "etd", "Telefon", "")
+                    oNode = xdoc.CreateNode(XmlNodeType.Element, "etd", "Telefon", aa)
                     oNode.InnerText = IIf(IsDBNull(xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0).Item("Telefon")), "", xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0).Item("Telefon"))
                     oSzczegoly.AppendChild(oNode)
                 End If
@@ -247,14 +247,14 @@ Partial Public Class Functions
                     ' Same rule as in the other branch: email values of 5 characters or fewer are
                     ' omitted.
                     If xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0).Item("Email").ToString.Length > 5 Then
-                        oNode = xdoc.CreateNode(XmlNodeType.Element, "etd", "Email", "")
+                        oNode = xdoc.CreateNode(XmlNodeType.Element, "etd", "Email", aa)
                         oNode.InnerText = IIf(IsDBNull(xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0).Item("Email")), "", xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0).Item("Email"))
                         oSzczegoly.AppendChild(oNode)
                     End If
                 End If
 
                 If IsDBNull(xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0).Item("Telefon")) = False Then
-                    oNode = xdoc.CreateNode(XmlNodeType.Element, "etd", "Telefon", "")
+                    oNode = xdoc.CreateNode(XmlNodeType.Element, "etd", "Telefon", aa)
                     oNode.InnerText = IIf(IsDBNull(xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0).Item("Telefon")), "", xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0).Item("Telefon"))
                     oSzczegoly.AppendChild(oNode)
                 End If

@@ -195,12 +195,12 @@ Partial Public Class Functions
                 End If
 
 
-                ' Only K_ columns present in the table are written. Values are copied as they are,
-                ' with a comma decimal separator turned into a dot. PodatekNalezny adds K_16, 18,
+                ' Only K_ columns present in the table and not null are written. Values are copied
+                ' as they are, with a comma decimal separator turned into a dot. PodatekNalezny adds K_16, 18,
                 ' 20, 24, 26, 28, 30, 33, 35, 36 and 37 and subtracts K_38 and 39. For example,
                 ' K_16=230, K_18=80 and K_38=50 give 260.00.
                 For c = 10 To 39  'Numery 10 .... 39 alfabetyczne wiec wystarczy brak kolumny (wypelnienia danymi wybranego zakresu)
-                    If xRow.Table.Columns.Contains("K_" & c.ToString) Then
+                    If xRow.Table.Columns.Contains("K_" & c.ToString) AndAlso Not IsDBNull(xRow.Item("K_" & c.ToString)) Then
                         xNewNode = xDoc.CreateNode(XmlNodeType.Element, "K_" & c.ToString, "")
                         xNewNode.InnerText = xRow.Item("K_" & c.ToString).ToString.Replace(",", ".")
                         Select Case c

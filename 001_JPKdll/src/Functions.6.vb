@@ -197,17 +197,16 @@ Partial Public Class Functions
 					xo2.AppendChild(xo)
 				End If
 				' Only the K_10 to K_39 columns present in the table are written, in ascending
-				' order. A missing column produces no element.
+				' order. A missing column or a DBNull value produces no element.
 				For j As Integer = 10 To 39
-					If dr.Table.Columns.Contains("K_" & j.ToString) Then
+					If dr.Table.Columns.Contains("K_" & j.ToString) AndAlso Not IsDBNull(dr("K_" & j.ToString)) Then
 						xo = xd.CreateNode(XmlNodeType.Element, "K_" + j.ToString, "")
 						' ToString follows the current culture, so a decimal comma is turned into
 						' a point.
 						xo.InnerText = dr("K_" & j.ToString).ToString.Replace(",", ".")
 						Select Case j
 							' The control total adds the listed columns and subtracts K_38 and
-							' K_39. For example, K_16=23, K_18=8 and K_38=5 give 26.00. A DBNull
-							' in a summed column throws and aborts the section.
+							' K_39. For example, K_16=23, K_18=8 and K_38=5 give 26.00.
 							Case 16, 18, 20, 24, 26, 28, 30, 33, 35, 36, 37
 								ctrl2 += dr("K_" + j.ToString)					'Increment
 							Case 38, 39

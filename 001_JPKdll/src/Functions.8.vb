@@ -98,13 +98,13 @@ Partial Public Class Functions
             xrows.AppendChild(xfile)
 
             xfile = doc.CreateNode(XmlNodeType.Element, "DataOd", "")
-            ' Takes the first ten characters of the value's text, which gives yyyy-MM-dd only when
-            ' that text starts in that form; shorter text throws and aborts the header.
-            xfile.InnerText = xIn.Tables("tbl_NaglowekJPK_VAT").Rows(0).Item("DataOd").ToString.Substring(0, 10)
+            ' Written as yyyy-MM-dd, whether the column holds a date or text such as
+            ' 2017-01-31T00:00:00. A value that is not a date throws and aborts the header.
+            xfile.InnerText = Convert.ToDateTime(xIn.Tables("tbl_NaglowekJPK_VAT").Rows(0).Item("DataOd")).ToString("yyyy-MM-dd")
             xrows.AppendChild(xfile)
 
             xfile = doc.CreateNode(XmlNodeType.Element, "DataDo", "")
-            xfile.InnerText = xIn.Tables("tbl_NaglowekJPK_VAT").Rows(0).Item("DataDo").ToString.Substring(0, 10)
+            xfile.InnerText = Convert.ToDateTime(xIn.Tables("tbl_NaglowekJPK_VAT").Rows(0).Item("DataDo")).ToString("yyyy-MM-dd")
             xrows.AppendChild(xfile)
 
             xfile = doc.CreateNode(XmlNodeType.Element, "DomyslnyKodWaluty", "")

@@ -138,13 +138,12 @@ Partial Public Class Functions
             xmlNode1.InnerText = Convert.ToDateTime(xIn.Tables("tbl_NaglowekJPK_VAT").Rows(0).Item("DataWytworzeniaJPK")).ToString("yyyy-MM-ddTHH:mm:ss")
             xmlNode.AppendChild(xmlNode1)
             xmlNode1 = xmlDoc.CreateNode(XmlNodeType.Element, "DataOd", "")
-            ' This keeps the first 10 characters of the value's default string form. The result is
-            ' yyyy-MM-dd only when the current culture prints dates starting that way. A string
-            ' shorter than 10 characters throws, and the header section then fails.
-            xmlNode1.InnerText = xIn.Tables("tbl_NaglowekJPK_VAT").Rows(0).Item("DataOd").ToString.Substring(0, 10)
+            ' Written as yyyy-MM-dd, whether the column holds a date or text such as
+            ' 2017-01-31T00:00:00. A value that is not a date throws and aborts the header.
+            xmlNode1.InnerText = Convert.ToDateTime(xIn.Tables("tbl_NaglowekJPK_VAT").Rows(0).Item("DataOd")).ToString("yyyy-MM-dd")
             xmlNode.AppendChild(xmlNode1)
             xmlNode1 = xmlDoc.CreateNode(XmlNodeType.Element, "DataDo", "")
-            xmlNode1.InnerText = xIn.Tables("tbl_NaglowekJPK_VAT").Rows(0).Item("DataDo").ToString.Substring(0, 10)
+            xmlNode1.InnerText = Convert.ToDateTime(xIn.Tables("tbl_NaglowekJPK_VAT").Rows(0).Item("DataDo")).ToString("yyyy-MM-dd")
             xmlNode.AppendChild(xmlNode1)
             xmlNode1 = xmlDoc.CreateNode(XmlNodeType.Element, "DomyslnyKodWaluty", "")
             xmlNode1.InnerText = xIn.Tables("tbl_NaglowekJPK_VAT").Rows(0).Item("DomyslnyKodWaluty")
@@ -174,7 +173,7 @@ Partial Public Class Functions
             xmlNode1 = xmlDoc.CreateNode(XmlNodeType.Element, "etd", "REGON", sEtdNameSpace)
             ' REGON is optional and is appended only when it is not empty. NIP and PelnaNazwa are
             ' always appended.
-            xmlNode1.InnerText = xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0).Item("REGON")
+            xmlNode1.InnerText = xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0).Item("REGON").ToString
             If xmlNode1.InnerText <> "" Then
                 xmlNode.AppendChild(xmlNode1)
             End If
@@ -324,11 +323,9 @@ Partial Public Class Functions
                     xmlNode1 = xmlDoc.CreateNode(XmlNodeType.Element, "WartoscPozycjiPZ", "")
                     xmlNode1.InnerText = t.Item("WartoscPozycjiPZ").ToString().Replace(",", ".")
                     t.Item("WartoscPozycjiPZ").ToString.Replace(",", ".")
-                    ' This parse turns dots into commas and then reads the text with the current
-                    ' culture, so it assumes a culture whose decimal separator is a comma. Under
-                    ' pl-PL, "12.50" becomes "12,50" and adds 12.5. Under a culture where the
-                    ' comma groups thousands, the same text adds 1250.
-                    dSW += Convert.ToDouble(t.Item("WartoscPozycjiPZ").ToString.Replace(".", ","))
+                    ' The sum reads the same dot-decimal text that is written, whatever the
+                    ' current culture: "12,50" and "12.50" both add 12.5.
+                    dSW += Convert.ToDouble(t.Item("WartoscPozycjiPZ").ToString.Replace(",", "."), CultureInfo.InvariantCulture)
                     xmlNode.AppendChild(xmlNode1)
                 End If
             Next
@@ -445,8 +442,8 @@ Partial Public Class Functions
                 If Not IsDBNull(t.Item("WartoscPozycjiWZ")) And t.Item("WartoscPozycjiWZ").ToString <> "" Then
                     xmlNode1 = xmlDoc.CreateNode(XmlNodeType.Element, "WartoscPozycjiWZ", "")
                     xmlNode1.InnerText = t.Item("WartoscPozycjiWZ").ToString().Replace(",", ".")
-                    ' This parse uses the same comma-culture assumption as the PZ sum.
-                    dSW += Convert.ToDouble(t.Item("WartoscPozycjiWZ").ToString.Replace(".", ","))
+                    ' This sum reads the written text as the PZ sum does.
+                    dSW += Convert.ToDouble(t.Item("WartoscPozycjiWZ").ToString.Replace(",", "."), CultureInfo.InvariantCulture)
                     xmlNode.AppendChild(xmlNode1)
                 End If
 
@@ -549,8 +546,8 @@ Partial Public Class Functions
                 If Not IsDBNull(t.Item("WartoscPozycjiRW")) And t.Item("WartoscPozycjiRW").ToString <> "" Then
                     xmlNode1 = xmlDoc.CreateNode(XmlNodeType.Element, "WartoscPozycjiRW", "")
                     xmlNode1.InnerText = t.Item("WartoscPozycjiRW").ToString().Replace(",", ".")
-                    ' This parse uses the same comma-culture assumption as the PZ sum.
-                    dSW += Convert.ToDouble(t.Item("WartoscPozycjiRW").ToString.Replace(".", ","))
+                    ' This sum reads the written text as the PZ sum does.
+                    dSW += Convert.ToDouble(t.Item("WartoscPozycjiRW").ToString.Replace(",", "."), CultureInfo.InvariantCulture)
                     xmlNode.AppendChild(xmlNode1)
                 End If
 
@@ -652,18 +649,17 @@ Partial Public Class Functions
                 If Not IsDBNull(t.Item("WartoscPozycjiMM")) And t.Item("WartoscPozycjiMM").ToString <> "" Then
                     xmlNode1 = xmlDoc.CreateNode(XmlNodeType.Element, "WartoscPozycjiMM", "")
                     xmlNode1.InnerText = t.Item("WartoscPozycjiMM").ToString().Replace(",", ".")
-                    ' The dot form is tried first and the comma form second, so the sum works
-                    ' under either kind of culture. Under pl-PL, "12.5" fails the first parse and
-                    ' is read as "12,5" on the second. If both parses fail, the event is raised
-                    ' but generation goes on. That line's value is still written but is left out
-                    ' of SumaMM, and the method can still return a path.
+                    ' The dot form is tried first and the Polish comma form second, whatever the
+                    ' current culture, so "12,5" and "12.5" both add 12.5. If both parses fail,
+                    ' the event is raised and "" returned.
                     Try
-                        dSW += Convert.ToDouble(t.Item("WartoscPozycjiMM").ToString().Replace(",", "."))
+                        dSW += Convert.ToDouble(t.Item("WartoscPozycjiMM").ToString().Replace(",", "."), CultureInfo.InvariantCulture)
                     Catch ex As Exception
                         Try
-                            dSW += Convert.ToDouble(t.Item("WartoscPozycjiMM").ToString().Replace(".", ","))
+                            dSW += Convert.ToDouble(t.Item("WartoscPozycjiMM").ToString().Replace(".", ","), CultureInfo.GetCultureInfo("pl-PL"))
                         Catch ex1 As Exception
                             RaiseEvent XmlCreationFailed("Błąd PZ pozycja " & i.ToString & ": " & ex.Message & ex.StackTrace)
+                            Return ""
                         End Try
 
                     End Try

@@ -17,7 +17,7 @@ Public Class FaTests
                    "P_106E_2", False, "RodzajFaktury", "VAT")
             AddRow(ds, "tbl_fa_Zamowienie", "P_2AZ", "ZAM/" & i, "WartoscZamowienia", 615.5D * i)
             For j = 1 To 2
-                AddRow(ds, "tbl_fa_FakturaWiersz", "P_2B", "FV/" & i, "P_7", "Towar-" & j, "P_8A", "szt", "P_8B", 2D, "P_9A", 250.25D * j,
+                AddRow(ds, "tbl_fa_FakturaWiersz", "P_2B", "FV/" & i, "P_7", "Usługa nr " & j & ", łączona", "P_8A", "szt", "P_8B", 2D, "P_9A", 250.25D * j,
                        "P_11", 500.5D * j, "P_12", "23")
                 AddRow(ds, "tbl_fa_ZamowienieWiersz", "P_2AZ", "ZAM/" & i, "P_7Z", "Towar-" & j, "P_8AZ", "szt", "P_8BZ", 1D,
                        "P_9AZ", 250D, "P_11NettoZ", 250D, "P_11VatZ", 57.5D, "P_12Z", "23")
@@ -45,11 +45,17 @@ Public Class FaTests
     <InlineData(4, JPKdll.Functions.sFA4_NameSpace)>
     Public Sub GenerateJpk_FA_WritesInvoicesLinesAndTotals(version As Integer, rootNamespace As String)
         Dim ds = FaDataSet()
+        DatedPeriod(ds)
+        Dim subject = ds.Tables("tbl_PodmiotJPK_VAT").Rows(0)
+        subject("REGON") = DBNull.Value
+        If version >= 2 Then subject("Ulica") = DBNull.Value
 
         Dim doc = Load(Generate(version, ds))
 
         Assert.Empty(Failures)
         Assert.Equal(rootNamespace, doc.DocumentElement.NamespaceURI)
+        Assert.Equal("2026-11-01", Text(doc, "/j:JPK/j:Naglowek/j:DataOd"))
+        If version >= 2 Then Assert.Equal("b.d", Text(doc, "/j:JPK/j:Podmiot1/j:AdresPodmiotu/*[local-name()='Ulica']"))
         For Each name In {"NIP", "PelnaNazwa"}
             Dim element = doc.SelectSingleNode("/j:JPK/j:Podmiot1/j:IdentyfikatorPodmiotu/*[local-name()='" & name & "']", Ns)
             Assert.Equal(doc.DocumentElement.GetNamespaceOfPrefix("etd"), element?.NamespaceURI)
@@ -59,6 +65,7 @@ Public Class FaTests
         Assert.Equal("2", Text(doc, "/j:JPK/j:FakturaCtrl/j:LiczbaFaktur"))
         Assert.Equal(Total(ds.Tables("tbl_fa_faktura"), "P_15"), Text(doc, "/j:JPK/j:FakturaCtrl/j:WartoscFaktur"))
         Assert.Equal(4, Count(doc, "/j:JPK/j:FakturaWiersz"))
+        Assert.Equal(2, Count(doc, "/j:JPK/j:FakturaWiersz[j:P_7='Usługa nr 1, łączona']"))
         Assert.Equal("4", Text(doc, "/j:JPK/j:FakturaWierszCtrl/j:LiczbaWierszyFaktur"))
         Assert.Equal(Total(ds.Tables("tbl_fa_FakturaWiersz"), "P_11"), Text(doc, "/j:JPK/j:FakturaWierszCtrl/j:WartoscWierszyFaktur"))
         If version >= 3 Then

@@ -34,6 +34,18 @@ Public MustInherit Class JpkTestBase
         Return ds
     End Function
 
+    ''' <summary>Turns the header's DataOd and DataDo into Date columns, as a caller that reads
+    ''' them from a database hands them on.</summary>
+    Protected Shared Sub DatedPeriod(ds As DataSet)
+        Dim header = ds.Tables("tbl_NaglowekJPK_VAT")
+        For Each name In {"DataOd", "DataDo"}
+            Dim value = CDate(header.Rows(0)(name))
+            header.Columns.Remove(name)
+            header.Columns.Add(name, GetType(Date))
+            header.Rows(0)(name) = value
+        Next
+    End Sub
+
     ''' <summary>Adds a row to the named table, creating the table and, typed by their values,
     ''' the columns it lacks: pairs of column name and value.</summary>
     Protected Shared Function AddRow(ds As DataSet, tableName As String, ParamArray pairs() As Object) As DataRow

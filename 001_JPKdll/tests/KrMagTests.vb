@@ -22,11 +22,13 @@ Public Class KrMagTests
     <Fact>
     Public Sub GenerateJpk_KR_WritesAccountsJournalAndTotals()
         Dim ds = KrDataSet()
+        DatedPeriod(ds)
 
         Dim doc = Load(Jpk.GenerateJpk_KR(ds))
 
         Assert.Empty(Failures)
         Assert.Equal(JPKdll.Functions.sKR_NameSpace, doc.DocumentElement.NamespaceURI)
+        Assert.Equal("2026-11-01", Text(doc, "/j:JPK/j:Naglowek/j:DataOd"))
         Assert.Equal(2, Count(doc, "/j:JPK/j:ZOiS"))
         Assert.Equal(2, Count(doc, "/j:JPK/j:Dziennik"))
         Assert.Equal("2", Text(doc, "/j:JPK/j:DziennikCtrl/j:LiczbaWierszyDziennika"))
@@ -46,9 +48,14 @@ Public Class KrMagTests
         Assert.StartsWith("Błąd podczas tworzenia sekcji sprzedaży pozycja 2", Assert.Single(Failures))
     End Sub
 
-    <Fact>
-    Public Sub GenerateJPK_MAG_WritesEveryDocumentKindWithTotals()
+    <Theory>
+    <InlineData("pl-PL")>
+    <InlineData("en-US")>
+    Public Sub GenerateJPK_MAG_WritesEveryDocumentKindWithTotals(culture As String)
+        CultureInfo.CurrentCulture = New CultureInfo(culture)
         Dim ds = HeaderAndSubject()
+        DatedPeriod(ds)
+        ds.Tables("tbl_PodmiotJPK_VAT").Rows(0)("REGON") = DBNull.Value
         AddRow(ds, "tbl_MAG_Magazyn", "Magazyn", "MAG1")
         AddColumns(ds, "tbl_MAG_PZWartosc", GetType(String), "DataOtrzymaniaPZ,Dostawca,NumerFaPZ,DataFaPZ")
         AddColumns(ds, "tbl_MAG_WZWartosc", GetType(String), "DataWydaniaWZ,OdbiorcaWZ,NumerFaWZ,DataFaWZ")
@@ -69,6 +76,7 @@ Public Class KrMagTests
 
         Assert.Empty(Failures)
         Assert.Equal(JPKdll.Functions.sMAG_NameSpace, doc.DocumentElement.NamespaceURI)
+        Assert.Equal("2026-11-01", Text(doc, "/j:JPK/j:Naglowek/j:DataOd"))
         For Each kind In {"PZ", "WZ", "RW", "MM"}
             Assert.Equal(2, Count(doc, $"/j:JPK/j:{kind}/j:{kind}Wartosc"))
             Assert.Equal(4, Count(doc, $"/j:JPK/j:{kind}/j:{kind}Wiersz"))

@@ -10,14 +10,14 @@ Public Class V7Tests
         Dim ds As New DataSet
         AddRow(ds, "tbl_NaglowekJPK_VAT", "kodSystemowy", kodSystemowy, "wersjaSchemy", "1-0E", "KodFormularza", "JPK_VAT",
                "WariantFormularza", "2", "DataWytworzeniaJPK", "2026-12-01T10:00:00", "CelZlozenia", "1", "KodUrzedu", "1471",
-               "Rok", "2026", "Miesiac", "11", "KodFormularzaDekl", "VAT-7", "WariantFormularzaDekl", "22", "Kwartal", "",
+               "Rok", "2026", "Miesiac", "11", "KodFormularzaDekl", "VAT-7", "WariantFormularzaDekl", "22", "Kwartal", DBNull.Value,
                "v7_wersjaSchemy", "1-0E", "v7_kodSystemowy", "VAT-7 (22)", "v7_RodzajZobowiazania", "Z", "v7_kodPodatku", "VAT")
         AddRow(ds, "tbl_PodmiotJPK_VAT", "OSOBA_FIZYCZNA", osobaFizyczna, "NIP", "5260001246", "PelnaNazwa", "Przykład Sp. z o.o.",
                "IMIE", "Jan", "NAZWISKO", "Kowalski", "DATAURODZENIA", "1980-01-01", "Email", "biuro@przyklad.pl", "Telefon", "221234567")
 
         AddColumns(ds, "tbl_DeklaracjaJPK_VAT", GetType(Decimal), String.Join(",", From p In Enumerable.Range(10, 60).Concat({540, 560, 660}) Select "P_" & p))
         AddColumns(ds, "tbl_DeklaracjaJPK_VAT", GetType(String), "P_ORDZU")
-        AddRow(ds, "tbl_DeklaracjaJPK_VAT", "P_19", 1110D, "P_20", 255.38D, "P_51", 239.38D, "P_55", 1.0000D)
+        AddRow(ds, "tbl_DeklaracjaJPK_VAT", "P_19", 1110D, "P_20", 255.38D, "P_51", 238.5D, "P_55", 1.0000D)
 
         AddColumns(ds, "tbl_SprzedazJPK_VAT", GetType(Boolean), Flags)
         AddColumns(ds, "tbl_ZakupJPK_VAT", GetType(Boolean), "IMP,MPP")
@@ -50,6 +50,7 @@ Public Class V7Tests
         Assert.Equal("5260001246", Text(doc, "/j:JPK/j:Podmiot1/j:OsobaNiefizyczna/j:NIP"))
         Assert.Equal("VAT-7", Text(doc, "/j:JPK/j:Deklaracja/j:Naglowek/j:KodFormularzaDekl"))
         Assert.Equal("255", Text(doc, "/j:JPK/j:Deklaracja/j:PozycjeSzczegolowe/j:P_20"))
+        Assert.Equal("239", Text(doc, "/j:JPK/j:Deklaracja/j:PozycjeSzczegolowe/j:P_51"))
         Assert.Equal("1", Text(doc, "/j:JPK/j:Deklaracja/j:PozycjeSzczegolowe/j:P_55"))
         Assert.Equal(2, Count(doc, "/j:JPK/j:Ewidencja/j:SprzedazWiersz[j:GTU_12='1']"))
         Assert.Equal("2", Text(doc, "//j:SprzedazCtrl/j:LiczbaWierszySprzedazy"))

@@ -20,10 +20,14 @@ Public Class ValidationTests
 
     <Fact>
     Public Sub ValidateJpkVAT2Xml_AcceptsValidFileAndReportsSchemaErrors()
-        Assert.Equal("", Jpk.ValidateJpkVAT2Xml(WriteVat2("1")))
+        Dim valid = WriteVat2("1")
+        Assert.Equal("", Jpk.ValidateJpkVAT2Xml(valid))
+        IO.File.Open(valid, IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.None).Dispose()
 
-        Dim message = Jpk.ValidateJpkVAT2Xml(WriteVat2("x"))
+        Dim invalid = WriteVat2("x")
+        Dim message = Jpk.ValidateJpkVAT2Xml(invalid)
         Assert.Contains("LiczbaWierszySprzedazy", message)
+        IO.File.Open(invalid, IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.None).Dispose()
     End Sub
 
     <Fact>
@@ -42,5 +46,10 @@ Public Class ValidationTests
 
         Assert.Equal("0", CStr(Jpk.Kwota("abc")))
         Assert.Single(Failures)
+
+        CultureInfo.CurrentCulture = New CultureInfo("en-US")
+        Assert.Equal("12.5", CStr(Jpk.Kwota("12,5")))
+        Assert.Equal("0", CStr(Jpk.Kwota("1,234.56")))
+        Assert.Equal(2, Failures.Count)
     End Sub
 End Class

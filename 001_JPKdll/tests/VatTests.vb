@@ -41,7 +41,7 @@ Public Class VatTests
     <Theory>
     <InlineData(2)>
     <InlineData(3)>
-    Public Sub GenerateJpkXmlVat_WritesZeroTaxOnceBesideNonZeroBase(version As Integer)
+    Public Sub GenerateJpkXmlVat_WritesZeroTaxOnceAndSkipsNullAmount(version As Integer)
         Dim ds = VatDataSet()
         AddColumns(ds, "tbl_SprzedazJPK_VAT", GetType(Decimal), "K_17,K_18")
         For Each row As DataRow In ds.Tables("tbl_SprzedazJPK_VAT").Rows
@@ -51,6 +51,7 @@ Public Class VatTests
         Dim sale = ds.Tables("tbl_SprzedazJPK_VAT").Rows(0)
         sale("K_17") = 0.05D
         sale("K_20") = 0D
+        ds.Tables("tbl_SprzedazJPK_VAT").Rows(1)("K_16") = DBNull.Value
 
         Dim doc = Load(If(version = 2, Jpk.GenerateJpkXmlVat2(ds), Jpk.GenerateJpkXmlVat3(ds)))
 
@@ -58,6 +59,8 @@ Public Class VatTests
         For Each column In {"K_17", "K_18", "K_19", "K_20"}
             Assert.Equal(1, Count(doc, "/j:JPK/j:SprzedazWiersz[1]/j:" & column))
         Next
+        Assert.Equal(0, Count(doc, "/j:JPK/j:SprzedazWiersz[2]/j:K_16"))
+        Assert.Equal("43.70", Text(doc, "//j:PodatekNalezny"))
     End Sub
 
     <Fact>
@@ -70,12 +73,12 @@ Public Class VatTests
     End Sub
 
     ''' <summary>A VAT-UE or VAT-UEK declaration of a company with two rows in each group.</summary>
-    Private Shared Function VatUeDataSet(kodFormularza As String, wersjaSchemy As String) As DataSet
+    Private Shared Function VatUeDataSet(kodFormularza As String, wersjaSchemy As String, osobaFizyczna As Boolean) As DataSet
         Dim ds As New DataSet
         AddRow(ds, "tbl_NaglowekJPK_VAT", "KodFormularza", kodFormularza, "WersjaSchemy", wersjaSchemy, "WariantFormularza", "5",
                "kodSystemowy", kodFormularza & " (5)", "Rok", "2026", "Miesiac", "11", "CelZlozenia", "1", "KodUrzedu", "1471")
-        AddRow(ds, "tbl_PodmiotJPK_VAT", "OSOBA_FIZYCZNA", False, "NIP", "5260001246", "PelnaNazwa", "Przykład Sp. z o.o.",
-               "Email", "biuro@przyklad.pl", "Telefon", DBNull.Value)
+        AddRow(ds, "tbl_PodmiotJPK_VAT", "OSOBA_FIZYCZNA", osobaFizyczna, "NIP", "5260001246", "PelnaNazwa", "Przykład Sp. z o.o.",
+               "IMIE", "Jan", "NAZWISKO", "Kowalski", "DATAURODZENIA", "1980-01-01", "Email", "biuro@przyklad.pl", "Telefon", "221234567")
         For Each group In {"1D", "2N", "3U"}
             Dim table = "tbl_VATUE_Grupa" & group(0)
             Dim p = "P_" & group(1)
@@ -88,15 +91,24 @@ Public Class VatTests
         Return ds
     End Function
 
+    ''' <summary>Email and Telefon of the subject stand beside its NIP, in the same etd namespace.</summary>
+    Private Sub AssertContactInEtdNamespace(doc As XmlDocument)
+        Dim nip = doc.SelectSingleNode("/j:Deklaracja/j:Podmiot1/*/*[local-name()='NIP']", Ns)
+        For Each name In {"Email", "Telefon"}
+            Assert.Equal(nip.NamespaceURI, nip.ParentNode.SelectSingleNode("*[local-name()='" & name & "']")?.NamespaceURI)
+        Next
+    End Sub
+
     <Fact>
     Public Sub GenerateVAT_UE_WritesEveryGroupRow()
-        Dim ds = VatUeDataSet("VAT-UE", "5-0E")
+        Dim ds = VatUeDataSet("VAT-UE", "5-0E", False)
 
         Dim doc = Load(Jpk.GenerateVAT_UE(ds))
 
         Assert.Empty(Failures)
         Assert.Equal("http://crd.gov.pl/wzor/2021/01/12/10293/", doc.DocumentElement.NamespaceURI)
         Assert.Equal("5260001246", Text(doc, "/j:Deklaracja/j:Podmiot1/*[local-name()='OsobaNiefizyczna']/*[local-name()='NIP']"))
+        AssertContactInEtdNamespace(doc)
         For Each group In {"1/j:P_Dc", "2/j:P_Nc", "3/j:P_Uc"}
             Dim written = doc.SelectNodes("/j:Deklaracja/j:PozycjeSzczegolowe/j:Grupa" & group, Ns)
             Assert.Equal({"1000", "2000"}, From n As XmlNode In written Select n.InnerText)
@@ -105,12 +117,13 @@ Public Class VatTests
 
     <Fact>
     Public Sub GenerateVAT_UE_CorrectionWritesBeforeBlockOnlyWhereGiven()
-        Dim ds = VatUeDataSet("VAT-UEK", "2-1E")
+        Dim ds = VatUeDataSet("VAT-UEK", "2-1E", True)
 
         Dim doc = Load(Jpk.GenerateVAT_UE(ds))
 
         Assert.Empty(Failures)
         Assert.Equal("http://crd.gov.pl/wzor/2021/01/26/10316/", doc.DocumentElement.NamespaceURI)
+        AssertContactInEtdNamespace(doc)
         For Each group In {"1/j:P_D", "2/j:P_N", "3/j:P_U"}
             Dim rows = doc.SelectNodes("/j:Deklaracja/j:PozycjeSzczegolowe/j:Grupa" & group(0), Ns)
             Assert.Equal(2, rows.Count)
