@@ -11,7 +11,6 @@ Partial Public Class Functions
     ''' the first failing section stops the whole build.
     ''' </summary>
     Public Function GenerateJpk_FA(ByVal xIn As DataSet, Optional ByVal sTargetFile As String = "", Optional ByVal bCreateIncorrect As Boolean = False) As String
-        Dim iFaLiczba As Integer
         Dim iPoz As Integer
         Dim dpFaWartosc As Double
         Dim dpPoz As Double
@@ -483,7 +482,6 @@ Partial Public Class Functions
             For Each drSTP As DataRow In xIn.Tables("tbl_fa_StawkiPodatku").Rows
                 iPoz += 1
                 elemNode = xd.CreateNode(XmlNodeType.Element, "StawkiPodatku", "")
-                xmlelem = elemNode
                 root.AppendChild(elemNode)
 
                 xmlnode = xd.CreateNode(XmlNodeType.Element, "Stawka1", "")

@@ -560,7 +560,6 @@ Partial Public Class Functions
                 lZakupy += 1
 
                 xNode = xDom.CreateNode(XmlNodeType.Element, "StawkiPodatku", "")
-                Dim xElementNode As XmlElement = xNode
                 xRoot.AppendChild(xNode)
 
                 xElement = xDom.CreateNode(XmlNodeType.Element, "Stawka1", "")

@@ -207,7 +207,6 @@ Partial Public Class Functions
             For Each dr1 As DataRow In xIn.Tables("tbl_fa_faktura").Rows
                 poz = poz + 1
                 xnode3 = xdoc.CreateNode(XmlNodeType.Element, "Faktura", "")
-                Dim xerpak As XmlElement = DirectCast(xnode3, XmlElement)
                 xnode2.AppendChild(xnode3)
 
                 'KodWaluty'
@@ -628,7 +627,6 @@ Partial Public Class Functions
 
                 posW = posW + 1
                 xnode3 = xdoc.CreateNode(XmlNodeType.Element, "FakturaWiersz", "")
-                Dim xerpak As XmlElement = DirectCast(xnode3, XmlElement)
                 xnode2.AppendChild(xnode3)
 
                 If IsDBNull(dr1.Item("P_2B")) = False And dr1.Item("P_2B").ToString() <> "" Then

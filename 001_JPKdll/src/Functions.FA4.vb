@@ -220,7 +220,6 @@ Partial Public Class Functions
 
                 i += 1
                 xSubNode = xDoc.CreateNode(System.Xml.XmlNodeType.Element, "Faktura", "")
-                xElement = xSubNode
                 xRoot.AppendChild(xSubNode)
                 ' Fields without a presence test are always written, even as empty elements when
                 ' the column is null. Fields with a test are left out entirely when null or empty.
@@ -586,7 +585,6 @@ Partial Public Class Functions
                 k += 1
 
                 xSubNode = xDoc.CreateNode(System.Xml.XmlNodeType.Element, "FakturaWiersz", "")
-                xElement = xSubNode
                 xRoot.AppendChild(xSubNode)
 
                 If Not IsDBNull(xtr.Item("P_2B")) And xtr.Item("P_2B").ToString() <> "" Then

@@ -207,7 +207,6 @@ Partial Public Class Functions
         Dim i As Integer
         Try
             i = 0
-            Dim dSUMA_AktywaPasywa As Double = 0
             For Each dr As DataRow In xIn.Tables("tbl_KR_ZOiS").Rows
                 ' 1-based number of the row being written, reported in the error message if that
                 ' row fails.

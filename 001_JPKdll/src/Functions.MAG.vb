@@ -14,9 +14,7 @@ Partial Public Class Functions
     ''' </summary>
     Public Function GenerateJPK_MAG(xIn As DataSet, Optional sTargetFile As String = "", Optional bCreateIncorrect As Boolean = False) As String
 
-        Dim dSumK10 As Double
         Dim i As Integer
-        Dim dSum As Double
         Dim sErr As String
         Dim sFile As String
         If sTargetFile <> "" Then

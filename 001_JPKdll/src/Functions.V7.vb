@@ -204,7 +204,6 @@ Partial Public Class Functions
         root = XMLdoc.SelectSingleNode("JPK")
         Try
             pozycja = 0 'deklaracja
-            Dim deklaracjaJPK_Kwota_2 As Double = 0
             For Each deklaracjaJPK_VAT As DataRow In xIn.Tables("tbl_DeklaracjaJPK_VAT").Rows
 
                 pozycja = pozycja + 1

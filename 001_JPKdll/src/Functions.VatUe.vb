@@ -25,7 +25,6 @@ Partial Public Class Functions
         Dim sOut As String
         Dim vTarget As String
         Dim vErrorMsg As String = ""
-        Dim dSum As Double = 0
         Dim k As Integer = 0
 
         ' With no target given, a new file name is built in the temp folder. The caller receives
@@ -279,7 +278,6 @@ Partial Public Class Functions
             ' and validated.
             If wariantJPKVATUE = "VAT-UE" Then
                 k = 0
-                dSum = 0
                 For Each rSzczegoly As DataRow In xIn.Tables("tbl_VATUE_Grupa1").Rows
                     ' k counts rows across all three groups together and is reported if a row
                     ' fails. For example, with 3 Grupa1 rows, a failure on the second Grupa2 row
@@ -362,7 +360,6 @@ Partial Public Class Functions
 
             If wariantJPKVATUE = "VAT-UEK" Then
                 k = 0
-                dSum = 0
                 For Each rSzczegoly As DataRow In xIn.Tables("tbl_VATUE_Grupa1").Rows
                     k += 1
                     oGrupa = xdoc.CreateNode(XmlNodeType.Element, "Grupa1", "")
