@@ -579,7 +579,7 @@ Partial Public Class Functions
             k = 0
             ' The line total is local to this Try and starts at zero, separate from the invoice
             ' total.
-            Dim wartoscFakturCalosciowa As Double = 0
+            Dim wartoscWierszyCalosciowa As Double = 0
 
             For Each xtr As DataRow In xIn.Tables("tbl_fa_FakturaWiersz").Rows
                 k += 1
@@ -641,7 +641,7 @@ Partial Public Class Functions
                 If Not IsDBNull(xtr.Item("P_11")) And xtr.Item("P_11").ToString() <> "" Then
                     xSubNode2 = xDoc.CreateNode(System.Xml.XmlNodeType.Element, "P_11", "")
                     xSubNode2.InnerText = CStr(IIf(IsDBNull(xtr.Item("P_11")), "", xtr.Item("P_11").ToString.Replace(",", ".")))
-                    wartoscFakturCalosciowa += IIf(IsDBNull(xtr.Item("P_11")), 0, xtr.Item("P_11"))
+                    wartoscWierszyCalosciowa += IIf(IsDBNull(xtr.Item("P_11")), 0, xtr.Item("P_11"))
                     xSubNode.AppendChild(xSubNode2)
                 End If
 
@@ -666,7 +666,7 @@ Partial Public Class Functions
                 xSubNode2 = xDoc.CreateNode(System.Xml.XmlNodeType.Element, "WartoscWierszyFaktur", "")
                 ' The same two-decimal, dot-separated format as WartoscFaktur. For example, 99.999
                 ' becomes "100.00" after rounding.
-                xSubNode2.InnerText = wartoscFakturCalosciowa.ToString("#############0.00").Replace(",", ".")
+                xSubNode2.InnerText = wartoscWierszyCalosciowa.ToString("#############0.00").Replace(",", ".")
                 xSubNode.AppendChild(xSubNode2)
                 xRoot.AppendChild(xSubNode)
             End If

@@ -12,16 +12,16 @@ Partial Public Class Functions
     ''' </summary>
     Public Function GenerateJpkXml_V7_wersja_2(ByVal xIn As DataSet, ByVal sTargetFile As String, ByVal osobaFizyczna As Boolean) As String
 
-        Dim XmlS As String 'plik XML jako string
+        Dim sXmlFile As String 'ścieżka pliku XML
         Dim sValidationResult As String
 
         'zdefiniowanie pliku wynikowego
         If sTargetFile = "" Then
             ' A fresh GUID name in the temp folder keeps calls without a target file from
             ' overwriting each other's output.
-            XmlS = System.IO.Path.GetTempPath() + Guid.NewGuid().ToString() + ".xml"
+            sXmlFile = System.IO.Path.GetTempPath() + Guid.NewGuid().ToString() + ".xml"
         Else
-            XmlS = sTargetFile
+            sXmlFile = sTargetFile
         End If
 
         '0 - utworzenie pliku XML JPK przez co generowane są potrzebne struktury
@@ -1231,15 +1231,15 @@ Partial Public Class Functions
             xmlDoc.PreserveWhitespace = True
             ' Setting PreserveWhitespace to True just before saving makes XmlDocument.Save write
             ' the document without added indentation. An existing file at the path is overwritten.
-            xmlDoc.Save(XmlS)
+            xmlDoc.Save(sXmlFile)
         Catch ex As Exception
             RaiseEvent XmlCreationFailed("Błąd podczas zapisu pliku XML JPK: " + ex.Message)
             Return ""
         End Try
 
-        sValidationResult = ValidateJpkVAT2Xml(XmlS)
+        sValidationResult = ValidateJpkVAT2Xml(sXmlFile)
         If sValidationResult = "" Then
-            Return XmlS
+            Return sXmlFile
         Else
             RaiseEvent XmlCreationFailed("Błąd podczas walidacji pliku XML JPK: " + sValidationResult)
             Return ""

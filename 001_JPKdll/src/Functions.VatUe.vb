@@ -61,7 +61,7 @@ Partial Public Class Functions
         oRoot = xdoc.CreateNode(XmlNodeType.Element, "Deklaracja", "")
         oElement = CType(oRoot, XmlElement)
 
-        Dim aa As String
+        Dim sEtdNs As String
         ' The root namespace is chosen from the form code, schema version and variant together.
         ' The namespace fields are assigned only when a combination matches. Any other combination
         ' keeps whatever value they held before this call.
@@ -84,9 +84,9 @@ Partial Public Class Functions
             End If
             oElement.SetAttribute("xmlns", VAT_UEK_ns)
             oElement.SetAttribute("xmlns:etd", sEtdNameSpace5_VAT_UEK)
-            ' aa carries the etd namespace used for the etd-prefixed taxpayer elements. It matches
+            ' sEtdNs carries the etd namespace used for the etd-prefixed taxpayer elements. It matches
             ' the xmlns:etd value written on the root.
-            aa = sEtdNameSpace5_VAT_UEK
+            sEtdNs = sEtdNameSpace5_VAT_UEK
         Else
             ' For VAT-UE, variant 5 matches whatever the schema version is, while variant 4 needs
             ' schema version 1-0E. Any form code other than "VAT-UEK" takes this branch.
@@ -100,7 +100,7 @@ Partial Public Class Functions
             End If
             oElement.SetAttribute("xmlns", VAT_UE_ns)
             oElement.SetAttribute("xmlns:etd", sEtdNameSpace5_VAT_UE)
-            aa = sEtdNameSpace5_VAT_UE
+            sEtdNs = sEtdNameSpace5_VAT_UE
         End If
 
         ' Naglowek and Podmiot1 are appended empty first so the XPath lookups below can find them
@@ -174,7 +174,7 @@ Partial Public Class Functions
             If xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0).Item("OSOBA_FIZYCZNA")?.ToString <> "True" Then
 
                 oSzczegoly = xdoc.SelectSingleNode("Deklaracja/Podmiot1")
-                oNode = xdoc.CreateNode(XmlNodeType.Element, "etd", "OsobaNiefizyczna", aa)
+                oNode = xdoc.CreateNode(XmlNodeType.Element, "etd", "OsobaNiefizyczna", sEtdNs)
                 oElement = CType(oSzczegoly, XmlElement)
                 ' The rola attribute goes on Podmiot1 itself, not on the etd child.
                 oElement.SetAttribute("rola", "Podatnik")
@@ -184,13 +184,13 @@ Partial Public Class Functions
 
                 oSzczegoly = oNode
 
-                oNode = xdoc.CreateNode(XmlNodeType.Element, "etd", "NIP", aa)
+                oNode = xdoc.CreateNode(XmlNodeType.Element, "etd", "NIP", sEtdNs)
                 ' NIP and PelnaNazwa must not be DBNull. A null value throws here, and the catch
                 ' reports a Podmiot error and returns "".
                 oNode.InnerText = xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0).Item("NIP")
                 oSzczegoly.AppendChild(oNode)
 
-                oNode = xdoc.CreateNode(XmlNodeType.Element, "etd", "PelnaNazwa", aa)
+                oNode = xdoc.CreateNode(XmlNodeType.Element, "etd", "PelnaNazwa", sEtdNs)
                 oNode.InnerText = xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0).Item("PelnaNazwa")
                 oSzczegoly.AppendChild(oNode)
 
@@ -198,7 +198,7 @@ Partial Public Class Functions
                     ' Email is written only when it is longer than 5 characters. Shorter values
                     ' are left out rather than written empty.
                     If xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0).Item("Email").ToString.Length > 5 Then
-                        oNode = xdoc.CreateNode(XmlNodeType.Element, "etd", "Email", aa)
+                        oNode = xdoc.CreateNode(XmlNodeType.Element, "etd", "Email", sEtdNs)
                         oNode.InnerText = IIf(IsDBNull(xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0).Item("Email")), "", xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0).Item("Email"))
                         oSzczegoly.AppendChild(oNode)
                     End If
@@ -207,7 +207,7 @@ Partial Public Class Functions
                 ' Telefon is written only when non-null. An empty string still produces an empty
                 ' element.
                 If IsDBNull(xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0).Item("Telefon")) = False Then
-                    oNode = xdoc.CreateNode(XmlNodeType.Element, "etd", "Telefon", aa)
+                    oNode = xdoc.CreateNode(XmlNodeType.Element, "etd", "Telefon", sEtdNs)
                     oNode.InnerText = IIf(IsDBNull(xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0).Item("Telefon")), "", xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0).Item("Telefon"))
                     oSzczegoly.AppendChild(oNode)
                 End If
@@ -215,28 +215,28 @@ Partial Public Class Functions
             Else
 
                 oSzczegoly = xdoc.SelectSingleNode("Deklaracja/Podmiot1")
-                oNode = xdoc.CreateNode(XmlNodeType.Element, "etd", "OsobaFizyczna", aa)
+                oNode = xdoc.CreateNode(XmlNodeType.Element, "etd", "OsobaFizyczna", sEtdNs)
                 oElement = CType(oSzczegoly, XmlElement)
                 oElement.SetAttribute("rola", "Podatnik")
 
                 oSzczegoly.AppendChild(oNode)
 
                 oSzczegoly = oNode
-                oNode = xdoc.CreateNode(XmlNodeType.Element, "etd", "NIP", aa)
+                oNode = xdoc.CreateNode(XmlNodeType.Element, "etd", "NIP", sEtdNs)
                 ' NIP, IMIE, NAZWISKO and DATAURODZENIA are required in this branch. A DBNull in
                 ' any of them ends the method through the catch below.
                 oNode.InnerText = xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0).Item("NIP")
                 oSzczegoly.AppendChild(oNode)
 
-                oNode = xdoc.CreateNode(XmlNodeType.Element, "etd", "ImiePierwsze", aa)
+                oNode = xdoc.CreateNode(XmlNodeType.Element, "etd", "ImiePierwsze", sEtdNs)
                 oNode.InnerText = xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0).Item("IMIE")
                 oSzczegoly.AppendChild(oNode)
 
-                oNode = xdoc.CreateNode(XmlNodeType.Element, "etd", "Nazwisko", aa)
+                oNode = xdoc.CreateNode(XmlNodeType.Element, "etd", "Nazwisko", sEtdNs)
                 oNode.InnerText = xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0).Item("NAZWISKO")
                 oSzczegoly.AppendChild(oNode)
 
-                oNode = xdoc.CreateNode(XmlNodeType.Element, "etd", "DataUrodzenia", aa)
+                oNode = xdoc.CreateNode(XmlNodeType.Element, "etd", "DataUrodzenia", sEtdNs)
                 ' The text is the implicit string conversion of whatever the column holds.
                 oNode.InnerText = xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0).Item("DATAURODZENIA")
                 oSzczegoly.AppendChild(oNode)
@@ -246,14 +246,14 @@ Partial Public Class Functions
                     ' Same rule as in the other branch: email values of 5 characters or fewer are
                     ' omitted.
                     If xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0).Item("Email").ToString.Length > 5 Then
-                        oNode = xdoc.CreateNode(XmlNodeType.Element, "etd", "Email", aa)
+                        oNode = xdoc.CreateNode(XmlNodeType.Element, "etd", "Email", sEtdNs)
                         oNode.InnerText = IIf(IsDBNull(xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0).Item("Email")), "", xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0).Item("Email"))
                         oSzczegoly.AppendChild(oNode)
                     End If
                 End If
 
                 If IsDBNull(xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0).Item("Telefon")) = False Then
-                    oNode = xdoc.CreateNode(XmlNodeType.Element, "etd", "Telefon", aa)
+                    oNode = xdoc.CreateNode(XmlNodeType.Element, "etd", "Telefon", sEtdNs)
                     oNode.InnerText = IIf(IsDBNull(xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0).Item("Telefon")), "", xIn.Tables("tbl_PodmiotJPK_VAT").Rows(0).Item("Telefon"))
                     oSzczegoly.AppendChild(oNode)
                 End If
